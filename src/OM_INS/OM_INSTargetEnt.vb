@@ -353,13 +353,17 @@ Public Class OM_INSTargetEnt
 				Case "NC", "MC", "A", "R", "GC"
 					'the action is based on the operation tag
 					'*the dsOM at this point is not in appropriate Format (The Master and Detail tags are yet to be included)*                         
-					StrTargetID = FnSetID(strUnqID, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("TargetID")), "TargetID", strBrID)
-					' FnSetID may swap the requested TargetID for the sequence's value. Writing it
-					' back keeps the insert and the response on the same ID.
-					dsOM.Tables("INS_tTargetEnt").Rows(0)("TargetID") = StrTargetID
+					' Only a new target takes its ID from the sequence; the others keep theirs.
+					If strOPRTN = "NC" Or strOPRTN = "GC" Then
+						StrTargetID = FnSetID(strUnqID, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("TargetID")), "TargetID", strBrID)
+						' FnSetID may swap the requested TargetID for the sequence's value. Writing it
+						' back, and confirming dsOM re-serialised, keeps the insert and the response on
+						' the same ID.
+						dsOM.Tables("INS_tTargetEnt").Rows(0)("TargetID") = StrTargetID
+					End If
 					' CBool accepts "True" or "False" in any case, or a numeric string. Anything
 					' else throws InvalidCastException before any write.
-					FuncRetArr = FnConfirm(strUnqID, XMLStr, CBool(allowoverride))
+					FuncRetArr = FnConfirm(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg), CBool(allowoverride))
 
 					'Fetch from the draft table
 				Case "NF", "GF"

@@ -1,0 +1,66 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONO.WELNONOGEN
+
+Namespace DAL_WELNONO
+
+    ''' <summary>
+    ''' Business support of every screen: the lists that SYS_tListDef defines by purpose, the
+    ''' record status of a screen's record, and the connection string.
+    ''' </summary>
+    Public Class clsWELNONO
+
+        Public Sub FuncInitComp()
+        End Sub
+
+        Public Function GetCnStr() As String
+            Return DAComCon.GetCnStr()
+        End Function
+
+        Public Function FuncCreateConnection(ByVal strKey As String, ByVal strConn As String) As Boolean
+            Return New DAComCon().FuncCreateConnection(strKey, strConn)
+        End Function
+
+        ''' <summary>
+        ''' Runs the list query of the purpose, with each value bound to the parameter that names
+        ''' holds at the same position (p_MnuID gives @p_MnuID). An unknown purpose gives an empty
+        ''' DataSet.
+        ''' </summary>
+        Public Function FnRtnListItem(ByVal strKey As String, ByVal strPurpose As String, ByVal colValues As Collection, ByVal colNames As Collection) As DataSet
+            Dim ds As New DataSet("NewDataSet")
+            Dim dtDef As DataTable = DAComCon.FnQuery(strKey, "SELECT SqlText FROM SYS_tListDef WHERE Purpose = @p0", strPurpose)
+            If dtDef.Rows.Count = 0 Then Return ds
+            Dim names As New List(Of String)
+            Dim values As New List(Of Object)
+            If colNames IsNot Nothing Then
+                For i As Integer = 1 To colNames.Count
+                    names.Add("@" & CStr(colNames(i)))
+                    values.Add(colValues(i))
+                Next
+            End If
+            Dim dt As DataTable = DAComCon.FnQueryNamed(strKey, CStr(dtDef.Rows(0)(0)), names, values)
+            dt.TableName = strPurpose
+            ds.Tables.Add(dt)
+            Return ds
+        End Function
+
+        ''' <summary>
+        ''' Sets evRecStatus for the record of the menu and key: "R" when its change was rejected,
+        ''' "P" while one waits for a checker, "D" for a draft, else "A". blnFrmTbl and blnModTbl
+        ''' are accepted and not used.
+        ''' </summary>
+        Public Sub FnReturnRecStatusEnt(ByVal strKey As String, ByVal strLang As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByRef ColnEntVar() As Collection,
+                                        ByVal strOprtn As String, ByVal strBrId As String, ByVal blnFrmTbl As String, ByVal blnModTbl As String)
+            Dim dt As DataTable = DAComCon.FnQuery(strKey, "SELECT Status FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1", strMnuId, strKeyVal)
+            Dim strStatus As String = "A"
+            If dt.Rows.Count > 0 Then
+                strStatus = CStr(dt.Rows(0)(0))
+            ElseIf strOprtn = "G" Then
+                strStatus = "D"
+            End If
+            Dim objGen As New clsWELNONOGEN
+            objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", strStatus)
+        End Sub
+
+    End Class
+
+End Namespace

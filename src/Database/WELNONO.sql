@@ -1,0 +1,175 @@
+-- WELNONO database for SQLite: the tables the screens use and the configuration rows they need.
+-- Create a database with:  sqlite3 WELNONO.db < src/Database/WELNONO.sql
+PRAGMA journal_mode = WAL;
+
+-- Framework ---------------------------------------------------------------------------------
+
+-- Menu settings: AuthReq 'Y' when a checker must approve the menu's changes.
+CREATE TABLE SYS_tMenu (
+    MnuId   TEXT PRIMARY KEY,
+    ScrId   TEXT,
+    AuthReq TEXT NOT NULL DEFAULT 'N'
+);
+
+-- Message texts by id and language; "|" marks where a value goes.
+CREATE TABLE SYS_tMessage (
+    MsgId   TEXT NOT NULL COLLATE NOCASE,
+    Lang    TEXT NOT NULL COLLATE NOCASE,
+    MsgText TEXT NOT NULL,
+    PRIMARY KEY (MsgId, Lang)
+);
+
+-- List queries by purpose; parameters are named as the screen names them (@p_MnuID, @p_BrID).
+CREATE TABLE SYS_tListDef (
+    Purpose TEXT PRIMARY KEY,
+    SqlText TEXT NOT NULL
+);
+
+-- Number sequences by purpose and branch ('' for all branches).
+CREATE TABLE SYS_tSequence (
+    Purpose   TEXT NOT NULL,
+    BrId      TEXT NOT NULL DEFAULT '',
+    NextValue INTEGER NOT NULL,
+    PRIMARY KEY (Purpose, BrId)
+);
+
+-- Changes waiting for a checker: Status 'P' pending, 'R' rejected.
+CREATE TABLE SYS_tUnAuth (
+    UnAuthID INTEGER PRIMARY KEY AUTOINCREMENT,
+    MnuId    TEXT NOT NULL,
+    KeyVal   TEXT NOT NULL,
+    BrId     TEXT,
+    Descr    TEXT,
+    XmlStr   TEXT,
+    Status   TEXT NOT NULL DEFAULT 'P',
+    CrtdBy   TEXT,
+    CrtdDt   TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    UNIQUE (MnuId, KeyVal)
+);
+
+-- Drafts of screens; DraftID is the HDU_PK_ID that opens one.
+CREATE TABLE SYS_tDraft (
+    DraftID    INTEGER PRIMARY KEY AUTOINCREMENT,
+    MnuId      TEXT,
+    KeyVal     TEXT,
+    BrId       TEXT,
+    Descr      TEXT,
+    relatedata TEXT,
+    CrtdBy     TEXT,
+    CrtdDt     TEXT,
+    LstModBy   TEXT,
+    LstModDt   TEXT
+);
+
+-- Addresses by purpose (CUS customer, NOM nominee, ...), owner ID and sub ID.
+CREATE TABLE SAM_tAddDetl (
+    PURPOSE     TEXT NOT NULL COLLATE NOCASE,
+    ID          TEXT NOT NULL,
+    SUBID       TEXT NOT NULL,
+    STATUS      TEXT,
+    ADDR1       TEXT,
+    ADDR2       TEXT,
+    CITY        TEXT,
+    PINCODE     TEXT,
+    PHONE       TEXT,
+    APPROVE     TEXT,
+    REJECT      TEXT,
+    SENDTOEDIT  TEXT,
+    LSTAPPRVDBY TEXT,
+    LSTAPPRVDDT TEXT,
+    CRTDBY      TEXT,
+    CRTDDT      TEXT,
+    LSTMODBY    TEXT,
+    LSTMODDT    TEXT,
+    PRIMARY KEY (PURPOSE, ID, SUBID)
+);
+
+-- Every saved version of an address.
+CREATE TABLE SAM_tAddDetl_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    PURPOSE     TEXT NOT NULL COLLATE NOCASE,
+    ID          TEXT NOT NULL,
+    SUBID       TEXT NOT NULL,
+    STATUS      TEXT,
+    ADDR1       TEXT,
+    ADDR2       TEXT,
+    CITY        TEXT,
+    PINCODE     TEXT,
+    PHONE       TEXT,
+    APPROVE     TEXT,
+    REJECT      TEXT,
+    SENDTOEDIT  TEXT,
+    LSTAPPRVDBY TEXT,
+    LSTAPPRVDDT TEXT,
+    CRTDBY      TEXT,
+    CRTDDT      TEXT,
+    LSTMODBY    TEXT,
+    LSTMODDT    TEXT
+);
+
+INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
+    ('P001', 'en-US', 'Record modified successfully'),
+    ('P002', 'en-US', 'Record deleted successfully'),
+    ('P003', 'en-US', 'Record approved successfully'),
+    ('P004', 'en-US', 'Record rejected successfully'),
+    ('P005', 'en-US', 'Draft saved successfully'),
+    ('P006', 'en-US', 'Record saved successfully'),
+    ('P007', 'en-US', 'The change cannot be approved by the user who made it'),
+    ('P008', 'en-US', 'The change was rejected and cannot be approved'),
+    ('P009', 'en-US', 'The pending change was already checked and rejected'),
+    ('P010', 'en-US', '| was taken meanwhile; the record is saved under a new |'),
+    ('P014', 'en-US', 'No pending change to approve'),
+    ('P019', 'en-US', 'Record not found'),
+    ('P020', 'en-US', 'Record saved and approved'),
+    ('P026', 'en-US', 'Draft could not be saved'),
+    ('P027', 'en-US', 'Draft could not be deleted'),
+    ('V002', 'en-US', '| is invalid'),
+    ('V017', 'en-US', 'No draft, pending change or history entry to open'),
+    ('V023', 'en-US', '| is already an agent'),
+    ('V025', 'en-US', '| not found'),
+    ('V040', 'en-US', 'The record was changed by another user'),
+    ('V072', 'en-US', '| differs from the session''s |'),
+    ('V099', 'en-US', 'Record cannot be deleted while it is approved or sent for edit'),
+    ('V269', 'en-US', 'Policy details not found'),
+    ('E001', 'en-US', 'The operation failed'),
+    ('E002', 'en-US', 'A pending change for this record exists already'),
+    ('E014', 'en-US', 'Approval failed'),
+    ('Err004', 'en-US', 'Draft could not be saved'),
+    ('Err006', 'en-US', 'Rejection failed'),
+    ('Err007', 'en-US', 'Draft could not be deleted'),
+    ('Err008', 'en-US', 'Address could not be saved'),
+    ('Err009', 'en-US', 'The change could not be queued for a checker'),
+    ('Err014', 'en-US', 'Approval failed');
+
+-- Target entry (OM_INSTargetEnt) ---------------------------------------------------------------
+
+CREATE TABLE INS_tTargetEnt (
+    BrID        TEXT NOT NULL,
+    TargetID    TEXT NOT NULL,
+    BusnsDt     TEXT,
+    Month       TEXT,
+    Year        TEXT,
+    CusID       TEXT,
+    TargetAmt   TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    Approve     TEXT,
+    Deleted     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    RVersion    TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    ApprvdBy    TEXT,
+    ApprvdDt    TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    PRIMARY KEY (BrID, TargetID)
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSTGT', 'OM_INSTargetEnt', 'N');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSTGT',
+    'SELECT TargetID, Month, Year, TargetAmt FROM INS_tTargetEnt WHERE BrID = @p_BrID ORDER BY CAST(TargetID AS INTEGER)');
