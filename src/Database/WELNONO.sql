@@ -4,11 +4,14 @@ PRAGMA journal_mode = WAL;
 
 -- Framework ---------------------------------------------------------------------------------
 
--- Menu settings: AuthReq 'Y' when a checker must approve the menu's changes.
+-- Menu settings: AuthReq 'Y' when a checker must approve the menu's changes, HistReq 'Y' when the
+-- screen keeps history, PrdID the insurance product that the menu works on.
 CREATE TABLE SYS_tMenu (
     MnuId   TEXT PRIMARY KEY,
     ScrId   TEXT,
-    AuthReq TEXT NOT NULL DEFAULT 'N'
+    AuthReq TEXT NOT NULL DEFAULT 'N',
+    HistReq TEXT NOT NULL DEFAULT 'N',
+    PrdID   TEXT
 );
 
 -- Message texts by id and language; "|" marks where a value goes.
@@ -84,6 +87,16 @@ CREATE TABLE SAM_tAddDetl (
     LSTMODBY    TEXT,
     LSTMODDT    TEXT,
     PRIMARY KEY (PURPOSE, ID, SUBID)
+);
+
+-- Customers, by branch and customer ID; their addresses are SAM_tAddDetl rows of purpose CUS.
+CREATE TABLE SAM_tCusMst (
+    CusBrID TEXT NOT NULL,
+    CusID   TEXT NOT NULL,
+    Title   TEXT,
+    Initial TEXT,
+    LName   TEXT,
+    PRIMARY KEY (CusBrID, CusID)
 );
 
 -- Every saved version of an address.
