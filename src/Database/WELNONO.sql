@@ -186,3 +186,36 @@ INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSTGT', 'OM_INSTargetEnt
 
 INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSTGT',
     'SELECT TargetID, Month, Year, TargetAmt FROM INS_tTargetEnt WHERE BrID = @p_BrID ORDER BY CAST(TargetID AS INTEGER)');
+
+-- Agent master (OM_AgentEntity) ----------------------------------------------------------------
+
+-- Branches; the branch of a new agent must be one of them.
+CREATE TABLE SAM_tBrMst (
+    BrID   TEXT PRIMARY KEY,
+    BrName TEXT
+);
+
+-- Agents by branch and AgentID (from the AGENTID sequence, one for all branches); a customer of
+-- the branch (SAM_tCusMst) is agent at most once.
+CREATE TABLE INS_tAgentEnt (
+    BrId        TEXT NOT NULL,
+    AgentID     TEXT NOT NULL,
+    CusID       TEXT NOT NULL,
+    AgentLName  TEXT,
+    Approve     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    PRIMARY KEY (BrId, AgentID),
+    UNIQUE (BrId, CusID)
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSAGT', 'OM_AgentEntity', 'N');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSAGT',
+    'SELECT AgentID, BrId, CusID, AgentLName FROM INS_tAgentEnt ORDER BY BrId, CAST(AgentID AS INTEGER)');

@@ -612,6 +612,7 @@ Namespace OM_AgntEnt
                         StrLclRet(1) = strerrmsg
                         objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTASKNAME", "LowLevel")
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                        Return StrLclRet
 
                     ElseIf StrLclRet(0) <> "0" Then
                         dsx = objTDll.FnXMLToDS(StrLclRet(1), "")
