@@ -186,3 +186,56 @@ INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSTGT', 'OM_INSTargetEnt
 
 INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSTGT',
     'SELECT TargetID, Month, Year, TargetAmt FROM INS_tTargetEnt WHERE BrID = @p_BrID ORDER BY CAST(TargetID AS INTEGER)');
+
+-- Insurance instance entry (OM_INSInstanceEnt) -------------------------------------------------
+
+-- Insured accounts, keyed by branch, product and account; account numbers run per product and
+-- branch (sequence purpose = PrdID).
+CREATE TABLE INS_tInstEnt (
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    AcctID      TEXT NOT NULL,
+    CusBrID     TEXT,
+    CusID       TEXT,
+    AcctLName   TEXT,
+    InsStDt     TEXT,
+    AccStatus   TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    Approve     TEXT,
+    Deleted     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    RVersion    TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    ApprvdBy    TEXT,
+    ApprvdDt    TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID)
+);
+
+-- Nominees (numbers from sequence purpose NOM, one for all branches); their addresses are
+-- SAM_tAddDetl rows of purpose NOM.
+CREATE TABLE DEP_tApplntNomneeDetl (
+    NominID         TEXT PRIMARY KEY,
+    BrId_SAM_tBrMst TEXT,
+    Title           TEXT,
+    Initial         TEXT,
+    ApplnLName      TEXT
+);
+
+-- The nominees of each account.
+CREATE TABLE DEP_tAcctNominLnk (
+    BrID    TEXT NOT NULL,
+    PrdID   TEXT NOT NULL,
+    AcctID  TEXT NOT NULL,
+    NominID TEXT NOT NULL,
+    PRIMARY KEY (BrID, PrdID, AcctID, NominID)
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSINST', 'OM_INSInstanceEnt', 'N');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSINST',
+    'SELECT AcctID, CusID, AcctLName FROM INS_tInstEnt WHERE BrID = @p_BrID AND PrdID = (SELECT PrdID FROM SYS_tMenu WHERE MnuId = @p_MnuID) ORDER BY CAST(AcctID AS INTEGER)');
