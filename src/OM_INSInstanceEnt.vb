@@ -145,7 +145,7 @@ Public Class OM_INSInstanceEnt
                     strLclCusBrID = objdal.FnChkCusID(strUnqID, strCusBrID, strCusID)
 
                     If strLclCusBrID = "0" Then
-                        StrMsgParam = FnReadCaption(ScrCaptnSchema, "INS_tInstEnt", "CusID")
+                        StrMsgParam = FnReadCaption(_ScrXmlCaption, "INS_tInstEnt", "CusID")
                         StrMsgParam = FnAssgnMsgParam(StrMsgParam, objTTDepr.FNReadResource("V002", strlang, "MSG"))
 
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", StrMsgParam, "")
@@ -175,7 +175,7 @@ Public Class OM_INSInstanceEnt
                             ' Status is reset to "-1" at the end of the method, so this failure
                             ' reaches the caller only through the appended V002 message.
                             StrLclRet(0) = "0"
-                            StrMsgParam = FnReadCaption(ScrCaptnSchema, "INS_tInstEnt", "CusID")
+                            StrMsgParam = FnReadCaption(_ScrXmlCaption, "INS_tInstEnt", "CusID")
                             StrMsgParam = FnAssgnMsgParam(StrMsgParam, objTTDepr.FNReadResource("V002", strlang, "MSG"))
 
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", StrMsgParam, "")
@@ -571,7 +571,7 @@ Public Class OM_INSInstanceEnt
             strTxnFlg = "Y"
 
             Select Case strOPRTN
-                Case "NC"
+                Case "NC", "GC"
                     ' The account number shown after fetch came only from GetNextValue.
                     ' SetNextValue may return a different value, and that value is the one saved.
                     strAcctID = FnSetID(strUnqID, dsOM.Tables("INS_tInstEnt").Rows(0).Item("AcctID"), strPrdID, strBrID)
@@ -628,7 +628,7 @@ Public Class OM_INSInstanceEnt
                     ' FnConfirm receives dsOM re-serialised, not XMLStr, so the confirmed AcctID
                     ' and nominee IDs set above are what get saved.
                     StrRetVal = FnConfirm(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg), allowoverride)
-                Case "MC", "A", "GC", "R"
+                Case "MC", "A", "R"
                     StrRetVal = FnConfirm(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg), allowoverride)
                 ' Draft tags do nothing here. The result array is returned with both elements
                 ' Nothing.
@@ -1504,7 +1504,7 @@ Public Class OM_INSInstanceEnt
                     ' silently points both reads at a different field.
                     strXMLNomin = dsModifyRows.Tables("TBLCONTROL").Rows(0).Item(5)
                     dsNomin = objTTDepr.FnXMLToDS(strXMLNomin, "")
-                    For intRowCount = 0 To dsNomin.Tables(0).Rows.Count - 1
+                    For intRowCount = 0 To If(dsNomin.Tables.Count = 0, -1, dsNomin.Tables(0).Rows.Count - 1)
                         ' Existence is read from element (1) of the check, not (0). "-1" marks the
                         ' nominee as existing ("U"), anything else as new ("NI").
                         StrNomValues = objdal.chkNomneID(strUnqID, dsNomin.Tables(0).Rows(intRowCount).Item("NominID"))
@@ -1798,7 +1798,7 @@ Public Class OM_INSInstanceEnt
                             Dim strXMLChkout As String = dsChkout1.Tables("TBLCONTROL").Rows(0).Item(5)
                             dsXml = objTTDepr.FnXMLToDS(strXMLChkout, "")
 
-                            For Ichk As Integer = 0 To dsXml.Tables(0).Rows.Count - 1
+                            For Ichk As Integer = 0 To If(dsXml.Tables.Count = 0, -1, dsXml.Tables(0).Rows.Count - 1)
                                 StrLclRet = objdal.chkNomneID(strUnqID, dsXml.Tables(0).Rows(Ichk).Item("NominID"))
                                 If StrLclRet(1) = "-1" Then
                                     dsXml.Tables(0).Rows(Ichk).Item("GrdRecStatus") = "U"
