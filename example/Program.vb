@@ -4,7 +4,7 @@ Imports System.Reflection
 ''' <summary>
 ''' Does the screen layer's part: creates the named OM class, sets its ScrXmlSchema and
 ''' ScrXmlCaption from Screens/ beside the assemblies, calls the named public method and prints
-''' element 0 and element 1 of the result.
+''' element 0 and element 1 of the result, then each ByRef argument as the method left it.
 ''' Usage: example OMClass Method Arg... where an argument @file stands for that file's text.
 ''' </summary>
 Module Program
@@ -27,7 +27,8 @@ Module Program
             If i + 2 < args.Length Then
                 Dim arg As String = args(i + 2)
                 If arg.StartsWith("@") Then arg = File.ReadAllText(arg.Substring(1))
-                values(i) = Convert.ChangeType(arg, params(i).ParameterType)
+                Dim pType As Type = params(i).ParameterType
+                values(i) = Convert.ChangeType(arg, If(pType.IsByRef, pType.GetElementType(), pType))
             Else
                 values(i) = params(i).DefaultValue
             End If
@@ -40,6 +41,10 @@ Module Program
         Else
             Console.WriteLine(result)
         End If
+        ' A ByRef argument, such as the response that FnAppenMsgSet changes, is printed as it came back.
+        For i As Integer = 0 To params.Length - 1
+            If params(i).ParameterType.IsByRef Then Console.WriteLine(values(i))
+        Next
         Return 0
     End Function
 

@@ -172,7 +172,7 @@ Partial Public Class OM_INSPolcyPlan
                     strPrdt = strPolicyID
                     ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrdt, False)
                     If ArrStrPK(0) = "-1" Then
-                        ds = objthedll.FnXMLToDS(ReturnStringTT(1), "")
+                        ds = objthedll.FnXMLToDS(ArrStrPK(1), "")
                         If (ds.Tables(0).Rows.Count) <> 0 Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", StrLang, "MSG"), "")
                             ReturnStringTT(1) = StrErrMsg
@@ -429,8 +429,8 @@ Partial Public Class OM_INSPolcyPlan
             ReturnString(0) = "-1"
             ObjBL.ScrXmlCaption = _ScrXmlCaption
             ObjBL.ScrXmlSchema = _ScrXmlSchema
-            ' This second connection is keyed by strUnqID, the same key that is passed to FnGenID
-            ' and FnSetID below.
+            ' This second connection is keyed by strUnqID, the key passed to FnGenID below. FnSetID
+            ' takes the sequence value under UniqueId, inside this save's transaction.
             objDATxn.FuncCreateConnection(strUnqID, strConn)
             Select Case Operation
                 Case "NC", "GC"
@@ -440,7 +440,7 @@ Partial Public Class OM_INSPolcyPlan
                     ' result replaces PolicyID. For "GC" this is the only work done before the
                     ' commit, since the second Select has no "GC" case.
                     If Detailds.Tables("INS_tPolicyPlanEnt").Rows(0)("PolicyID") = FnGenID(strUnqID, "POLCYPLN") Then
-                        ID = FnSetID(strUnqID, strPrimaryKey, "POLCYPLN")
+                        ID = FnSetID(UniqueId, strPrimaryKey, "POLCYPLN")
                         Detailds.Tables("INS_tPolicyPlanEnt").Rows(0)("PolicyID") = ID
                     End If
             End Select
@@ -455,6 +455,7 @@ Partial Public Class OM_INSPolcyPlan
                     ' order in the detail table matters.
                     ReturnString = ObjBL.FnChkPolicyDet(UniqueId, strPrimaryKey, Detailds.Tables(0).Rows(0)(1), Detailds.Tables(0).Rows(0)(3), Detailds.Tables(0).Rows(0)(5), 1, StrErrMsg, StrLang)
                     If ReturnString(0) = "-1" Then
+                        ReturnString(0) = "0"
                         StrErrMsg = ReturnString(1)
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
@@ -476,6 +477,7 @@ Partial Public Class OM_INSPolcyPlan
                                 ReturnString = ObjBL.FnChkPolicyDet(UniqueId, strPrimaryKey, Detailds.Tables(0).Rows(0)(1), Detailds.Tables(0).Rows(0)(3), Detailds.Tables(0).Rows(0)(5), 4, StrErrMsg, StrLang)
 
                                 If ReturnString(0) = "-1" Then
+                                    ReturnString(0) = "0"
                                     StrErrMsg = ReturnString(1)
                                     ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                                     Return ReturnString
@@ -809,6 +811,7 @@ Partial Public Class OM_INSPolcyPlan
             ' Only the TextChanged event of TXTGLHeadId is handled. Any other event returns the
             ' incoming message unchanged with status "-1".
             If ctrlName = "TXTGLHeadId" And EventName = "TextChanged" Then
+                StrPrimaryKey = ds.Tables("INS_tPolicyPlanEnt").Rows(0)("GLHeadId")
                 ReturnStr = objDAL.FnGetHeadDetails(strUniqueID, StrPrimaryKey, StrErrMsg, StrLang)
                 If ReturnStr(0) = "-1" Then
                     xds = objthedll.FnXMLToDS(ReturnStr(1), "")

@@ -186,3 +186,73 @@ INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSTGT', 'OM_INSTargetEnt
 
 INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSTGT',
     'SELECT TargetID, Month, Year, TargetAmt FROM INS_tTargetEnt WHERE BrID = @p_BrID ORDER BY CAST(TargetID AS INTEGER)');
+
+-- Policy plan (OM_INSPolcyPlan) ---------------------------------------------------------------
+
+-- The branches, products and GL heads that a plan names.
+CREATE TABLE SAM_tBrMst (
+    BrID   TEXT PRIMARY KEY,
+    BrName TEXT
+);
+
+CREATE TABLE INS_tPrdMst (
+    PrdID   TEXT PRIMARY KEY,
+    PrdName TEXT
+);
+
+CREATE TABLE SAM_tGLHead (
+    GLHeadId   TEXT PRIMARY KEY,
+    GLHeadName TEXT
+);
+
+-- Policy plans, PolicyID from the POLCYPLN sequence; the arrears and premium collection screens
+-- look a plan up by branch, product and GL head. SendToEdit: 'Y' a change waits for a checker,
+-- 'R' it was rejected, 'N' none.
+CREATE TABLE INS_tPolicyPlanEnt (
+    PolicyID    TEXT PRIMARY KEY,
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    GLHeadId    TEXT,
+    PolicyNo    TEXT,
+    PolicyDescr TEXT,
+    SumAssured  TEXT,
+    PremAmount  TEXT,
+    PremFreq    TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+-- Every saved version of a plan, when the menu keeps history.
+CREATE TABLE INS_tPolicyPlanEnt_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    PolicyID    TEXT NOT NULL,
+    BrID        TEXT,
+    PrdID       TEXT,
+    GLHeadId    TEXT,
+    PolicyNo    TEXT,
+    PolicyDescr TEXT,
+    SumAssured  TEXT,
+    PremAmount  TEXT,
+    PremFreq    TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq, HistReq) VALUES ('INSPLN', 'OM_INSPolcyPlan', 'N', 'Y');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPLN',
+    'SELECT PolicyID, PolicyNo, PolicyDescr, PrdID FROM INS_tPolicyPlanEnt WHERE BrID = @p_BrID ORDER BY CAST(PolicyID AS INTEGER)');
+
+INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
+    ('V110', 'en-US', '| | already exists'),
+    ('V111', 'en-US', 'This |, | and | are in plan | already');
