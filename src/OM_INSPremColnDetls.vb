@@ -721,6 +721,7 @@ Partial Public Class OM_INSPremColnDetls
             objDAL.ScrXmlSchema = ScrXmlSchema
 
             If ctrlName = "TXTGLHeadId" And EventName = "TextChanged" Then
+                StrGL = ds.Tables("INS_tPremCollDet").Rows(0)("GLHeadId")
                 StrAC = objDAL.FnGetHeadDetails(StrScrDID, StrGL, StrErrMsg, StrLang)
                 If StrAC(0) = "-1" Then
                     dsDet = objthedll.FnXMLToDS(StrAC(1), "")

@@ -337,3 +337,63 @@ INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPLN',
 INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
     ('V110', 'en-US', '| | already exists'),
     ('V111', 'en-US', 'This |, | and | are in plan | already');
+
+-- Premium collection (OM_INSPremColnDetls) -----------------------------------------------------
+
+-- Premiums collected, one a day for a branch, product and GL head; PolicyNo is the plan's
+-- (INS_tPolicyPlanEnt) of the same branch, product and GL head. SendToEdit: 'Y' a change waits
+-- for a checker, 'R' it was rejected, 'N' none.
+CREATE TABLE INS_tPremCollDet (
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    GLHeadId    TEXT NOT NULL,
+    BusnsDt     TEXT NOT NULL,
+    PolicyNo    TEXT,
+    ReceiptNo   TEXT,
+    DueDt       TEXT,
+    CollAmt     TEXT,
+    LateFee     TEXT,
+    PayMode     TEXT,
+    InstrNo     TEXT,
+    InstrDt     TEXT,
+    Remarks     TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, GLHeadId, BusnsDt)
+);
+
+-- Every saved version of a collection, when the menu keeps history.
+CREATE TABLE INS_tPremCollDet_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    GLHeadId    TEXT NOT NULL,
+    BusnsDt     TEXT NOT NULL,
+    PolicyNo    TEXT,
+    ReceiptNo   TEXT,
+    DueDt       TEXT,
+    CollAmt     TEXT,
+    LateFee     TEXT,
+    PayMode     TEXT,
+    InstrNo     TEXT,
+    InstrDt     TEXT,
+    Remarks     TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+-- A new collection starts with the menu's PrdID; set it to the product the menu collects for.
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq, HistReq) VALUES ('INSPRM', 'OM_INSPremColnDetls', 'N', 'Y');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPRM',
+    'SELECT BrID, PrdID, GLHeadId, BusnsDt, PolicyNo, CollAmt FROM INS_tPremCollDet WHERE BrID = @p_BrID ORDER BY BusnsDt, PrdID, GLHeadId');
