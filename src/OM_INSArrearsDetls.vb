@@ -831,7 +831,7 @@ Partial Public Class OM_INSArrearsDetls
     End Function
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         Try
-            DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
+            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
             DSet.Tables(0).Rows(0).Item(ItmName) = ItmVal.ToString
         Catch ex As Exception
             Throw
@@ -894,7 +894,7 @@ Partial Public Class OM_INSArrearsDetls
             objDAL.ScrXmlSchema = ScrXmlSchema
 
             If ctrlName = "TXTGLHeadId" And EventName = "TextChanged" Then
-
+                strHeadId = ds.Tables("INS_tArrearDetails").Rows(0)("GLHeadId")
                 strRetval = objDAL.FnGetHeadDetails(StrUnqKy, strHeadId, StrErrMsg, StrLang)
 
                 If strRetval(0) = "-1" Then

@@ -337,3 +337,53 @@ INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPLN',
 INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
     ('V110', 'en-US', '| | already exists'),
     ('V111', 'en-US', 'This |, | and | are in plan | already');
+
+-- Arrears details (OM_INSArrearsDetls) ---------------------------------------------------------
+
+-- Premium arrears of an insured account (INS_tInstEnt) under a policy reference, keyed by
+-- branch, product, account and RefPolID; PolicyNo is the plan's (INS_tPolicyPlanEnt) of the
+-- account's branch and product. SendToEdit: 'Y' a change waits for a checker, 'R' it was
+-- rejected, 'N' none.
+CREATE TABLE INS_tArrearDetails (
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    AcctID      TEXT NOT NULL,
+    RefPolID    TEXT NOT NULL,
+    GLHeadId    TEXT,
+    PolicyNo    TEXT,
+    OverDueAmt  TEXT,
+    PendAmt     TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID, RefPolID)
+);
+
+-- Every saved version of an entry, when the menu keeps history.
+CREATE TABLE INS_tArrearDetails_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    AcctID      TEXT NOT NULL,
+    RefPolID    TEXT NOT NULL,
+    GLHeadId    TEXT,
+    PolicyNo    TEXT,
+    OverDueAmt  TEXT,
+    PendAmt     TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq, HistReq) VALUES ('INSARR', 'OM_INSArrearsDetls', 'N', 'Y');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSARR',
+    'SELECT AcctID, RefPolID, PolicyNo, OverDueAmt, PendAmt FROM INS_tArrearDetails WHERE BrID = @p_BrID AND PrdID = (SELECT PrdID FROM SYS_tMenu WHERE MnuId = @p_MnuID) ORDER BY CAST(AcctID AS INTEGER), RefPolID');
