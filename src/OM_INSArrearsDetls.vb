@@ -831,7 +831,7 @@ Partial Public Class OM_INSArrearsDetls
     End Function
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         Try
-            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
+            DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
             DSet.Tables(0).Rows(0).Item(ItmName) = ItmVal.ToString
         Catch ex As Exception
             Throw

@@ -66,15 +66,16 @@ Namespace DAL_INSUR
 
         ''' <summary>
         ''' The entry in the screen's column order with BrName and the product's name (DPrdID) from
-        ''' the masters, then SendtoEdit, LstModBy and LstModDt: "-1" and the XML, else "0".
+        ''' the masters, then SendtoEdit, LSTMODBY and LSTMODDT: "-1" and the XML, else "0".
         ''' blnView is accepted and not used: the new-entry and modify fetches read LstModBy and
-        ''' LstModDt as the view does.
+        ''' LstModDt as the view does, and the fetch of a pending change adds its own LstModBy and
+        ''' LstModDt beside them, which the names' other case allows.
         ''' </summary>
         Public Function FuncGetHeadStatus(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
                                           ByVal strRefPolID As String, ByVal blnView As Boolean) As String()
             Dim dt As DataTable = DAComCon.FnQuery(strKey,
                 "SELECT a.GLHeadId, a.BrID, b.BrName, a.PrdID, r.PrdName AS DPrdID, a.AcctID, a.RefPolID, a.PolicyNo, a.OverDueAmt, a.PendAmt, " &
-                "a.SendToEdit AS SendtoEdit, a.LstModBy, a.LstModDt FROM INS_tArrearDetails a LEFT JOIN SAM_tBrMst b ON b.BrID = a.BrID " &
+                "a.SendToEdit AS SendtoEdit, a.LstModBy AS LSTMODBY, a.LstModDt AS LSTMODDT FROM INS_tArrearDetails a LEFT JOIN SAM_tBrMst b ON b.BrID = a.BrID " &
                 "LEFT JOIN INS_tPrdMst r ON r.PrdID = a.PrdID WHERE a.BrID = @p0 AND a.PrdID = @p1 AND a.AcctID = @p2 AND a.RefPolID = @p3",
                 strBrID, strPrdID, strAcctID, strRefPolID)
             Return FnFound(dt, "INS_tArrearDetails")
