@@ -894,7 +894,7 @@ Partial Public Class OM_INSArrearsDetls
             objDAL.ScrXmlSchema = ScrXmlSchema
 
             If ctrlName = "TXTGLHeadId" And EventName = "TextChanged" Then
-
+                strHeadId = ds.Tables("INS_tArrearDetails").Rows(0)("GLHeadId")
                 strRetval = objDAL.FnGetHeadDetails(StrUnqKy, strHeadId, StrErrMsg, StrLang)
 
                 If strRetval(0) = "-1" Then
