@@ -337,3 +337,48 @@ INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPLN',
 INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
     ('V110', 'en-US', '| | already exists'),
     ('V111', 'en-US', 'This |, | and | are in plan | already');
+
+-- Claim details (OM_ClaimDetls) ---------------------------------------------------------------
+
+-- Claims on insured accounts (INS_tInstEnt), ClaimID from the CLAIM sequence (one for all
+-- branches). Approve 'Y' once approved; SendToEdit 'Y' while a change waits for a checker; Reject
+-- 'Y' when the checker rejected it.
+CREATE TABLE INS_tClaimDetails (
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    ClaimID     TEXT NOT NULL,
+    AcctID      TEXT,
+    ClaimDt     TEXT,
+    Approve     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, ClaimID)
+);
+
+-- The approved versions of a claim that later approvals replaced; HistID is the HDU_PK_ID that
+-- opens one.
+CREATE TABLE INS_tClaimDetails_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    ClaimID     TEXT NOT NULL,
+    AcctID      TEXT,
+    ClaimDt     TEXT,
+    Approve     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSCLM', 'OM_ClaimDetls', 'N');

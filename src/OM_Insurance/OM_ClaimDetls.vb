@@ -277,7 +277,7 @@ Public Class OM_ClaimDetls
                         strMsgVal = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strMsgVal)
                         StrLclRet(0) = "1"
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
                     Else
                         strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
@@ -398,6 +398,9 @@ Public Class OM_ClaimDetls
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"))
                                     StrRet(0) = "-1"
+                                Else
+                                    strpar = "0"
+                                    StrErrMsg = StrLclRet(1)
                                 End If
                             Else
                                 TxnFlag = True
@@ -408,6 +411,9 @@ Public Class OM_ClaimDetls
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                                     StrRet(0) = "-1"
+                                Else
+                                    strpar = "0"
+                                    StrErrMsg = StrLclRet(1)
                                 End If
                                 If Not _ParentMnuId = "" Then
                                     StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strScrMVal, stropbrid)
@@ -449,7 +455,7 @@ Public Class OM_ClaimDetls
                                 TxnFlag = False
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
-                                StrRet(0) = "0"
+                                StrLclRet(0) = "0"
                                 TxnFlag = False
                             End If
                         Else
