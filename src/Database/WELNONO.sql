@@ -337,3 +337,96 @@ INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSPLN',
 INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
     ('V110', 'en-US', '| | already exists'),
     ('V111', 'en-US', 'This |, | and | are in plan | already');
+
+-- Commission details (OM_CommsnDetls) ------------------------------------------------------------
+
+-- Insurance companies; a commission entry names one of them.
+CREATE TABLE INS_tInsCmpMst (
+    InsCmpID   TEXT PRIMARY KEY,
+    InsCmpName TEXT
+);
+
+-- Commission entries, one per branch, product, business date and insurance company; Code is the
+-- entry's code as the screen gives it, DBrID the branch as shown.
+CREATE TABLE INS_tCommDetails (
+    BrID        TEXT NOT NULL,
+    PrdID       TEXT NOT NULL,
+    BusnsDt     TEXT NOT NULL,
+    InsCmpID    TEXT NOT NULL,
+    DBrID       TEXT,
+    AcctID      TEXT,
+    Code        TEXT,
+    Approve     TEXT,
+    Reject      TEXT,
+    SendToEdit  TEXT,
+    CrtdBy      TEXT,
+    CrtdDt      TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, BusnsDt, InsCmpID)
+);
+
+-- The commission slabs of an entry (the grid GrdCommsn_GrdXml), by row number SlNo: a period
+-- from LYears/LMon/LDay to UYears/UMon/UDay, an amount band LAmt to UAmt and the percentages.
+CREATE TABLE INS_tCommSlab (
+    BrID     TEXT NOT NULL,
+    PrdID    TEXT NOT NULL,
+    BusnsDt  TEXT NOT NULL,
+    InsCmpID TEXT NOT NULL,
+    SlNo     TEXT NOT NULL,
+    LYears   TEXT,
+    LMon     TEXT,
+    LDay     TEXT,
+    UYears   TEXT,
+    UMon     TEXT,
+    UDay     TEXT,
+    LAmt     TEXT,
+    UAmt     TEXT,
+    LPer     TEXT,
+    UPer     TEXT,
+    PRIMARY KEY (BrID, PrdID, BusnsDt, InsCmpID, SlNo)
+);
+
+-- Every stored version of an entry (HistID is the HDU_PK_ID of a history view) and its slabs.
+CREATE TABLE INS_tCommDetails_H (
+    HistID      INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID        TEXT,
+    PrdID       TEXT,
+    BusnsDt     TEXT,
+    InsCmpID    TEXT,
+    DBrID       TEXT,
+    AcctID      TEXT,
+    Code        TEXT,
+    Approve     TEXT,
+    SendToEdit  TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+CREATE TABLE INS_tCommSlab_H (
+    HistID INTEGER NOT NULL,
+    SlNo   TEXT NOT NULL,
+    LYears TEXT,
+    LMon   TEXT,
+    LDay   TEXT,
+    UYears TEXT,
+    UMon   TEXT,
+    UDay   TEXT,
+    LAmt   TEXT,
+    UAmt   TEXT,
+    LPer   TEXT,
+    UPer   TEXT,
+    PRIMARY KEY (HistID, SlNo)
+);
+
+INSERT INTO SYS_tMenu (MnuId, ScrId, AuthReq) VALUES ('INSCOMM', 'OM_CommsnDetls', 'N');
+
+INSERT INTO SYS_tListDef (Purpose, SqlText) VALUES ('INSCOMM',
+    'SELECT BrID, PrdID, BusnsDt, InsCmpID, Code, DBrID FROM INS_tCommDetails ORDER BY BrID, BusnsDt, InsCmpID');
+
+INSERT INTO SYS_tMessage (MsgId, Lang, MsgText) VALUES
+    ('V318', 'en-US', 'A commission entry for | on | exists already');

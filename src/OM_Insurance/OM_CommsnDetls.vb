@@ -54,7 +54,7 @@ Public Class OM_CommsnDetls
     Private _ParentScrId As String
     Private _ParentXML As String
     Private strOprBrID As String
-    Private strTName As String
+    Private strTName As String = "INS_tCommDetails"
 
     Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Private objDALBSy As New WELNONO.DAL_WELNONO.clsWELNONO
@@ -287,7 +287,7 @@ Public Class OM_CommsnDetls
             ' The transaction spans the pending-entry delete and the table update, so a failed
             ' update also restores the pending entries.
             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
-            strPrimaryKey = dsOM.Tables(strTName).Rows(0)("Code")
+            strPrimaryKey = dsOM.Tables(strTName).Rows(0)("BrID") & "|" & dsOM.Tables(strTName).Rows(0)("PrdID") & "|" & dsOM.Tables(strTName).Rows(0)("BusnsDt") & "|" & dsOM.Tables(strTName).Rows(0)("InsCmpID")
             strScrMVal = strPrimaryKey
             strScrDispVal = strPrimaryKey
 
@@ -297,7 +297,7 @@ Public Class OM_CommsnDetls
                     ' record is updated. Otherwise the same steps run only if
                     ' FnAcctEntSendToEditChk returns "-1"; if it does not, V099 is reported and
                     ' nothing changes.
-                    Arr(0) = objdal.FnCodeApprvdChk(strUnqID, dsOM.Tables("INS_tCommDetails").Rows(0)("Code"))
+                    Arr(0) = objdal.FnCodeApprvdChk(strUnqID, strScrMVal)
                     If Arr(0) = "-1" Then
                         Arr = objUnAuth.FnDelUnAuthRecs(strUnqID, strMnuID, strScrMVal, strLang)
                         If Arr(0) = "-1" Then
@@ -314,7 +314,7 @@ Public Class OM_CommsnDetls
                         End If
                     Else
                         'modified on 15_01_2009
-                        Arr(0) = objdal.FnAcctEntSendToEditChk(strUnqID, dsOM.Tables(strTName).Rows(0)("BrID"), dsOM.Tables(strTName).Rows(0)("BRDID"))
+                        Arr(0) = objdal.FnAcctEntSendToEditChk(strUnqID, dsOM.Tables(strTName).Rows(0)("BrID"), dsOM.Tables(strTName).Rows(0)("DBrID"))
                         If Arr(0) = "-1" Then
                             Arr = objUnAuth.FnDelUnAuthRecs(strUnqID, strMnuID, strScrMVal, strLang)
                             If Arr(0) = "-1" Then
@@ -846,16 +846,17 @@ Public Class OM_CommsnDetls
                     For intCounter = 1 To dsResult2.Tables(0).Columns.Count - 1
                         FnAssignToDS(dsresult, dsResult2.Tables(0).Columns(intCounter).ToString(), dsResult2.Tables(0).Rows(0).Item(intCounter))
                     Next
-                    ' When the approved copy already has an Approve column it is set in place,
-                    ' since adding it again would throw.
+                    ' When the approved copy already has an Approve column (a new entry's copy,
+                    ' which has REJECT too) they are set in place, since adding them would throw.
                     If Not (dsresult.Tables(0).Columns.Contains("Approve")) Then
                         FnAssignToDS(dsresult, "APPROVE", "Y")
                         FnAssignToDS(dsresult, "SENDTOEDIT", "N")
+                        FnAssignToDS(dsresult, "REJECT", "N")
                     Else
                         dsresult.Tables(0).Rows(0).Item("Approve") = "Y"
                         dsresult.Tables(0).Rows(0).Item("SENDTOEDIT") = "N"
+                        dsresult.Tables(0).Rows(0).Item("REJECT") = "N"
                     End If
-                    FnAssignToDS(dsresult, "REJECT", "N")
                     Arr = objdal.FnSAM_sGeneral_UPD(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsresult, StrErrMsg), AllowOverride, strUsrID, strLogDt)
                     If Arr(0) = "-1" Then
                         If Arr(0) = "-1" Then
@@ -1341,6 +1342,7 @@ Public Class OM_CommsnDetls
                     dtHDUCont = dsOM.Tables("TBLCONTROLDEF").Copy()
                     dtTblOMTask = dsOM.Tables("TBLOMTASK").Copy()
                     dtTblCont = dsOM.Tables("TBLCONTROL").Copy()
+                    Arr = objdal.FnInsCommsnSEL(strUnqID, strOPRTN, strMnuID, "", "", "", "", strKeyID)
                     If Arr(0) = "-1" Then
 
                         dsout = objTTDepr.FnXMLToDS(Arr(1))
@@ -1354,13 +1356,13 @@ Public Class OM_CommsnDetls
                         dsOM.DataSetName = "DETAIL"
                         dsout.Tables.Remove("table")
                         dsout.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsout)
+                        dsOM.Tables("TBLCONTROL").Rows(0)("GrdCommsn_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsout)
                         dsOM.Tables("TBLCONTROL").Rows(0)("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID")
 
 
                         If Arr(0) = "-1" Then
                             Dim ds1 As New DataSet
-                            Arr1 = objdal.Func_SAM_sGeneralStat(strUnqID, dsOM.Tables("SAM_tGeneral").Rows(0)("BrID"))
+                            Arr1 = objdal.Func_SAM_sGeneralStat(strUnqID, strKeyID)
                             If Arr1(0) <> "0" Then
                                 ds1 = objTTDepr.FnXMLToDS(Arr1(1))
                                 If ds1.Tables.Count > 0 Then
