@@ -126,13 +126,7 @@ Namespace DAL_INSUR
         ''' <summary>The GL head from SAM_tGLHead: "-1" and its XML, else "0" and StrErrMsg with
         ''' V025.</summary>
         Public Function FnGetHeadDetails(ByVal strKey As String, ByVal strHeadId As String, ByVal StrErrMsg As String, ByVal StrLang As String) As String()
-            Dim dt As DataTable = DAComCon.FnQuery(strKey, "SELECT GLHeadId, GLHeadName FROM SAM_tGLHead WHERE GLHeadId = @p0", strHeadId)
-            If dt.Rows.Count = 0 Then
-                Dim strText As String = clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, "INS_tArrearDetails", "GLHeadId"),
-                                                                      New StrManip().FNReadResource("V025", StrLang, "MSG"))
-                Return New String() {"0", New clsXMLMessage().FuncAppendMessage(StrErrMsg, "V025", "VALIDATION", strText, ""), ""}
-            End If
-            Return FnFound(dt, "SAM_tGLHead")
+            Return clsDAL_INSPolcyPlan.FnGLHead(strKey, strHeadId, StrErrMsg, StrLang, clsXMLMessage.FnReadCaption(ScrXmlCaption, "INS_tArrearDetails", "GLHeadId"))
         End Function
 
     End Class
