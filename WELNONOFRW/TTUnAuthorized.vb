@@ -4,7 +4,7 @@ Namespace FRW.TTUnAuthorized
 
     ''' <summary>
     ''' The maker-checker store. A change that waits for a checker is one row of SYS_tUnAuth, found
-    ''' by menu and record key (UnAuthID, the HDU_PK_ID, names it too), holding the screen XML in
+    ''' by menu, record key and branch (UnAuthID, the HDU_PK_ID, names it too), holding the screen XML in
     ''' XmlStr with status "P" (pending) or "R" (rejected). Whether a menu needs a checker is the
     ''' AuthReq setting of SYS_tMenu. Members answer {status, XML or ERRMSG, ...}.
     ''' </summary>
@@ -20,8 +20,10 @@ Namespace FRW.TTUnAuthorized
             Return New StrManip().FnDSToXML(ds)
         End Function
 
-        Private Shared Function FnFind(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String) As DataTable
-            Return DAComCon.FnQuery(strKey, "SELECT XmlStr, Status, UnAuthID, CrtdBy, LstModBy FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1", strMnuId, strKeyVal)
+        Private Const KeyWhere As String = " WHERE MnuId = @p0 AND KeyVal = @p1 AND BrId = @p2"
+
+        Private Shared Function FnFind(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String) As DataTable
+            Return DAComCon.FnQuery(strKey, "SELECT XmlStr, Status, UnAuthID, CrtdBy, LstModBy FROM SYS_tUnAuth" & KeyWhere, strMnuId, strKeyVal, If(strBrId, ""))
         End Function
 
         Public Sub FuncInitComp()
@@ -36,7 +38,7 @@ Namespace FRW.TTUnAuthorized
         ''' <summary>"-1" and XML whose first cell, XmlStr, is the pending screen XML; "6" when the
         ''' change was rejected; "0" when there is none.</summary>
         Public Function FnFetchFrmUnAuth(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String) As String()
-            Dim dt As DataTable = FnFind(strKey, strMnuId, strKeyVal)
+            Dim dt As DataTable = FnFind(strKey, strMnuId, strKeyVal, strBrId)
             If dt.Rows.Count = 0 Then Return FnRet("0")
             If CStr(dt.Rows(0)("Status")) = "R" Then Return FnRet("6")
             Return FnRet("-1", FnXml(dt))
@@ -49,19 +51,19 @@ Namespace FRW.TTUnAuthorized
             Return FnRet("-1", FnXml(dt))
         End Function
 
-        ''' <summary>"-1" when stored; "0" with E002 when the menu and key have a change
+        ''' <summary>"-1" when stored; "0" with E002 when the menu, key and branch have a change
         ''' already.</summary>
         Public Function FnInsertUnAuth(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String, ByVal strDescr As String, ByVal strUsrId As String, ByVal strDt As String, ByVal strXml As String) As String()
-            If FnFind(strKey, strMnuId, strKeyVal).Rows.Count > 0 Then Return FnFailed("E002")
+            If FnFind(strKey, strMnuId, strKeyVal, strBrId).Rows.Count > 0 Then Return FnFailed("E002")
             DAComCon.FnExecute(strKey, "INSERT INTO SYS_tUnAuth (MnuId, KeyVal, BrId, Descr, XmlStr, Status, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p4, 'P', @p5, @p6)",
-                strMnuId, strKeyVal, strBrId, strDescr, strXml, strUsrId, strDt)
+                strMnuId, strKeyVal, If(strBrId, ""), strDescr, strXml, strUsrId, strDt)
             Return FnRet("-1")
         End Function
 
         ''' <summary>Replaces the change's XML and makes it pending again.</summary>
         Public Function FnUpdateUnAuth(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String, ByVal strDescr As String, ByVal strXml As String, ByVal strModBy As String, ByVal strModDt As String) As String()
-            Dim n As Integer = DAComCon.FnExecute(strKey, "UPDATE SYS_tUnAuth SET Descr = @p2, XmlStr = @p3, Status = 'P', LstModBy = @p4, LstModDt = @p5 WHERE MnuId = @p0 AND KeyVal = @p1",
-                strMnuId, strKeyVal, strDescr, strXml, strModBy, strModDt)
+            Dim n As Integer = DAComCon.FnExecute(strKey, "UPDATE SYS_tUnAuth SET Descr = @p3, XmlStr = @p4, Status = 'P', LstModBy = @p5, LstModDt = @p6" & KeyWhere,
+                strMnuId, strKeyVal, If(strBrId, ""), strDescr, strXml, strModBy, strModDt)
             Return If(n > 0, FnRet("-1"), FnFailed("E002"))
         End Function
 
@@ -71,7 +73,7 @@ Namespace FRW.TTUnAuthorized
         ''' entry stays until FnDeleteUnAuth.
         ''' </summary>
         Public Function FnApprove(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String, ByVal strUsrId As String, ByVal strDt As String) As String()
-            Dim dt As DataTable = FnFind(strKey, strMnuId, strKeyVal)
+            Dim dt As DataTable = FnFind(strKey, strMnuId, strKeyVal, strBrId)
             If dt.Rows.Count = 0 Then Return FnRet("2")
             Dim row As DataRow = dt.Rows(0)
             If CStr(row("Status")) = "R" Then Return FnRet("5")
@@ -83,21 +85,22 @@ Namespace FRW.TTUnAuthorized
 
         ''' <summary>Marks the pending change rejected: "-1", or "0" when nothing is pending.</summary>
         Public Function FnReject(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String) As String()
-            Dim n As Integer = DAComCon.FnExecute(strKey, "UPDATE SYS_tUnAuth SET Status = 'R' WHERE MnuId = @p0 AND KeyVal = @p1 AND Status = 'P'", strMnuId, strKeyVal)
+            Dim n As Integer = DAComCon.FnExecute(strKey, "UPDATE SYS_tUnAuth SET Status = 'R'" & KeyWhere & " AND Status = 'P'", strMnuId, strKeyVal, If(strBrId, ""))
             Return FnRet(If(n > 0, "-1", "0"))
         End Function
 
         ''' <summary>Removes the change: "-1", or "0" when there was none.</summary>
         Public Function FnDeleteUnAuth(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strBrId As String) As String()
-            Dim n As Integer = DAComCon.FnExecute(strKey, "DELETE FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1", strMnuId, strKeyVal)
+            Dim n As Integer = DAComCon.FnExecute(strKey, "DELETE FROM SYS_tUnAuth" & KeyWhere, strMnuId, strKeyVal, If(strBrId, ""))
             Return FnRet(If(n > 0, "-1", "0"))
         End Function
 
         ''' <summary>Removes every change of the menu and key before the record is deleted; "-1"
-        ''' also when there was none. The fourth argument is a language or a branch, and is not
-        ''' used.</summary>
+        ''' also when there was none. The fourth argument is a language or a branch; a branch of
+        ''' SAM_tBrMst narrows it to that branch's changes.</summary>
         Public Function FnDelUnAuthRecs(ByVal strKey As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByVal strLangOrBr As String) As String()
-            DAComCon.FnExecute(strKey, "DELETE FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1", strMnuId, strKeyVal)
+            DAComCon.FnExecute(strKey, "DELETE FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1 AND (BrId = @p2 OR @p2 NOT IN (SELECT BrID FROM SAM_tBrMst))",
+                strMnuId, strKeyVal, If(strLangOrBr, ""))
             Return FnRet("-1")
         End Function
 

@@ -189,6 +189,20 @@ Public Class OM_AgentEntityTests
     End Sub
 
     <Fact>
+    Public Sub Checker_ModifyKeepsTheAgentUntilApproved_AndARejectedOneLeavesIt()
+        NewOM().FnSetToDB(Req("NC", "1"), "false")
+        NeedChecker()
+        NewOM().FnSetToDB(Req("MC", "1", name:="Perera-Silva", user:="U9"), "false")
+        Assert.Equal("Perera|Y|U9", Scalar("SELECT AgentLName || '|' || SendToEdit || '|' || LstModBy FROM INS_tAgentEnt WHERE AgentID = '1'"))
+        Assert.Equal({"P003"}, MsgIds(NewOM().FnSetToDB(Req("A", "1", user:="U8"), "false")(1)))
+        Assert.Equal("Perera-Silva", Scalar("SELECT AgentLName FROM INS_tAgentEnt WHERE AgentID = '1'"))
+
+        NewOM().FnSetToDB(Req("MC", "1", name:="Fernando", user:="U9"), "false")
+        Assert.Equal({"P004"}, MsgIds(NewOM().FnSetToDB(Req("R", "1", user:="U8"), "false")(1)))
+        Assert.Equal("Perera-Silva|Y", Scalar("SELECT AgentLName || '|' || Reject FROM INS_tAgentEnt WHERE AgentID = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub Delete_RemovesTheAgent_AndAnUnknownOneIsNotFound()
         NewOM().FnSetToDB(Req("NC", "1"), "false")
         Dim res() As String = NewOM().FnDeleteFrmDB(Req("D", "1"), "false")

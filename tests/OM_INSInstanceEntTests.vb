@@ -89,6 +89,7 @@ Public Class OM_INSInstanceEntTests
     Public Sub SaveNew_WithoutChecker_NumbersAndStoresTheNomineesWithAddresses()
         Dim res() As String = NewOM().FnSetToDB(Req("NC", "1", Grid(Nom("", "Sita"), Nom("", "Ravi"))), "false")
         Assert.Equal("-1", res(0))
+        Assert.Contains("P006", MsgIds(res(1)))
         Assert.Contains("Nominee ID is : 1", res(1))
         Assert.Contains("Nominee ID is : 2", res(1))
         Assert.Equal("Auto", Scalar("SELECT LstApprvdBy FROM INS_tInstEnt WHERE BrID = '01' AND PrdID = '20' AND AcctID = '1'"))
@@ -119,6 +120,7 @@ Public Class OM_INSInstanceEntTests
         Dim modify() As String = NewOM().FnFetchFrmDB(Req("M", "1"), "false")
         Dim res() As String = NewOM().FnSetToDB(Repost(modify(1), "MC", addNom:=Nom("", "Gita")), "false")
         Assert.Equal("-1", res(0))
+        Assert.Contains("P001", MsgIds(res(1)))
         Assert.Contains("Nominee ID is : 3", res(1))
         Assert.Equal("1,2,3", Links("1"))
         Assert.Equal("Gita Street", Scalar("SELECT ADDR1 FROM SAM_tAddDetl WHERE PURPOSE = 'NOM' AND ID = '3'"))
@@ -146,6 +148,19 @@ Public Class OM_INSInstanceEntTests
         Assert.Contains("P004", MsgIds(reject(1)))
         Assert.Equal("Y", Scalar("SELECT Reject FROM INS_tInstEnt WHERE AcctID = '2'"))
         Assert.Equal("R", Scalar("SELECT Status FROM SYS_tUnAuth WHERE KeyVal = '01|20|2'"))
+    End Sub
+
+    <Fact>
+    Public Sub Checker_ModifyKeepsTheAccountUntilApproved_AndARejectedOneLeavesIt()
+        NewOM().FnSetToDB(Req("NC", "1", Grid(Nom("", "Sita"))), "false")
+        NeedChecker()
+        Dim modify() As String = NewOM().FnFetchFrmDB(Req("M", "1"), "false")
+        NewOM().FnSetToDB(Repost(modify(1), "MC", "U9", Nom("", "Ravi")).Replace("Rao Cover", "Rao Plus"), "false")
+        Assert.Equal("Rao Cover|Y|U9", Scalar("SELECT AcctLName || '|' || SendToEdit || '|' || LstModBy FROM INS_tInstEnt WHERE AcctID = '1'"))
+        Assert.Equal("1", Links("1"))
+        Assert.Contains("P004", MsgIds(NewOM().FnSetToDB(Req("R", "1", user:="U8"), "false")(1)))
+        Assert.Equal("Rao Cover|Y", Scalar("SELECT AcctLName || '|' || Reject FROM INS_tInstEnt WHERE AcctID = '1'"))
+        Assert.Equal("1", Links("1"))
     End Sub
 
     <Fact>

@@ -10,9 +10,10 @@ Public Class OM_INSTargetEntTests
     End Function
 
     Private Shared Function Req(ByVal tag As String, Optional ByVal targetId As String = "", Optional ByVal amount As String = "50000",
-                                Optional ByVal hdu As String = "", Optional ByVal user As String = "U7", Optional ByVal brId As String = "01") As String
+                                Optional ByVal hdu As String = "", Optional ByVal user As String = "U7", Optional ByVal brId As String = "01",
+                                Optional ByVal session As String = "01") As String
         Return "<XMLMSG><ENTITYVAR><evUsrId>" & user & "</evUsrId><evMnuId>INSTGT</evMnuId><evScrId>OM_INSTargetEnt</evScrId>" &
-            "<evDateTime>20261215093000</evDateTime><evLogDt>15-12-2026 09:30:00</evLogDt><evBrId>01</evBrId>" &
+            "<evDateTime>20261215093000</evDateTime><evLogDt>15-12-2026 09:30:00</evLogDt><evBrId>" & session & "</evBrId>" &
             "<evBusnsDt>15-12-2026</evBusnsDt><evOprtnTag>" & tag & "</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang></ENTITYVAR>" &
             "<DETAIL><INS_tTargetEnt><TargetID>" & targetId & "</TargetID><BrID>" & brId & "</BrID><BusnsDt>15-12-2026</BusnsDt>" &
             "<Month>12</Month><Year>2026</Year><CusID>C100</CusID><TargetAmt>" & amount & "</TargetAmt></INS_tTargetEnt>" &
@@ -31,6 +32,10 @@ Public Class OM_INSTargetEntTests
         Sql("UPDATE SYS_tMenu SET AuthReq = 'Y' WHERE MnuId = 'INSTGT'")
     End Sub
 
+    Private Shared Function Target(ByVal cols As String, ByVal targetId As String, Optional ByVal brId As String = "01") As String
+        Return Scalar("SELECT " & cols & " FROM INS_tTargetEnt WHERE TargetID = @p0 AND BrID = @p1", targetId, brId)
+    End Function
+
     <Fact>
     Public Sub InitPage_TakesBranchAndBusinessDateFromTheSession()
         Dim res() As String = NewOM().FnInitPage(Req("", brId:=""))
@@ -47,7 +52,9 @@ Public Class OM_INSTargetEntTests
 
     <Fact>
     Public Sub SaveNew_WithoutChecker_IsStoredApprovedAndNotQueued()
-        Assert.Equal("-1", NewOM().FnSetToDB(Req("NC", "1"), "false")(0))
+        Dim res() As String = NewOM().FnSetToDB(Req("NC", "1"), "false")
+        Assert.Equal("-1", res(0))
+        Assert.Equal({"P006"}, MsgIds(res(1)))
         Assert.Equal("Auto", Scalar("SELECT LstApprvdBy FROM INS_tTargetEnt WHERE BrID = '01' AND TargetID = '1'"))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SYS_tUnAuth"))
     End Sub
@@ -107,6 +114,38 @@ Public Class OM_INSTargetEntTests
     End Sub
 
     <Fact>
+    Public Sub Checker_ModifyKeepsTheDataUntilApproved_AndARejectedOneLeavesIt()
+        NewOM().FnSetToDB(Req("NC", "1", "60000"), "false")
+        NeedChecker()
+        Dim save() As String = NewOM().FnSetToDB(Req("MC", "1", "65000", user:="U9"), "false")
+        Assert.Equal({"P001"}, MsgIds(save(1)))
+        Assert.Equal("60000|Y|U9", Target("TargetAmt || '|' || SendToEdit || '|' || LstModBy", "1"))
+        Assert.Contains("P003", MsgIds(NewOM().FnSetToDB(Req("A", "1", user:="U8"), "false")(1)))
+        Assert.Equal("65000", Target("TargetAmt", "1"))
+
+        NewOM().FnSetToDB(Req("MC", "1", "70000", user:="U9"), "false")
+        Assert.Contains("P004", MsgIds(NewOM().FnSetToDB(Req("R", "1", user:="U8"), "false")(1)))
+        Assert.Equal("65000|Y", Target("TargetAmt || '|' || Reject", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub Checker_PendingCopiesOfOneNumberInTwoBranchesStayApart()
+        Sql("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Main'), ('02', 'East')")
+        NeedChecker()
+        NewOM().FnSetToDB(Req("NC", "1"), "false")
+        NewOM().FnSetToDB(Req("R", "1", user:="U8"), "false")
+        Dim saved() As String = NewOM().FnSetToDB(Req("NC", "1", "70000", brId:="02", session:="02"), "false")
+        Assert.Equal("-1", saved(0))
+        Dim modify() As String = NewOM().FnFetchFrmDB(Req("M", "1", "", brId:="02", session:="02"), "false")
+        Assert.Equal("-1", modify(0))
+        Assert.Equal("70000|P", Field(modify(1), "TargetAmt") & "|" & Field(modify(1), "evRecStatus"))
+        Assert.Contains("P003", MsgIds(NewOM().FnSetToDB(Req("A", "1", user:="U8", brId:="02", session:="02"), "false")(1)))
+        Assert.Equal("U8", Target("LstApprvdBy", "1", "02"))
+        Assert.Equal("|Y", Target("LstApprvdBy || '|' || Reject", "1"))
+        Assert.Equal("01|R", Scalar("SELECT BrId || '|' || Status FROM SYS_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub Drafts_AreSavedUpdatedOpenedAndSavedAsTargets()
         Assert.Contains("P005", MsgIds(NewOM().FnSetToDB(Req("NF", "1"), "false")(1)))
         Dim draftId As String = Scalar("SELECT DraftID FROM SYS_tDraft")
@@ -137,6 +176,17 @@ Public Class OM_INSTargetEntTests
         Assert.Contains("P002", MsgIds(res(1)))
         Assert.Null(Scalar("SELECT 1 FROM INS_tTargetEnt"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_LeavesTheSameNumberOfAnotherBranch()
+        Sql("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Main'), ('02', 'East')")
+        NeedChecker()
+        NewOM().FnSetToDB(Req("NC", "1"), "false")
+        NewOM().FnSetToDB(Req("NC", "1", brId:="02", session:="02"), "false")
+        Assert.Equal("-1", NewOM().FnDeleteFrmDB(Req("D", "1"), "false")(0))
+        Assert.Equal("02", Scalar("SELECT group_concat(BrID) FROM INS_tTargetEnt"))
+        Assert.Equal("02", Scalar("SELECT group_concat(BrId) FROM SYS_tUnAuth"))
     End Sub
 
     <Fact>

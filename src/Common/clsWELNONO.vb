@@ -45,12 +45,13 @@ Namespace DAL_WELNONO
 
         ''' <summary>
         ''' Sets evRecStatus for the record of the menu and key: "R" when its change was rejected,
-        ''' "P" while one waits for a checker, "D" for a draft, else "A". blnFrmTbl and blnModTbl
-        ''' are accepted and not used.
+        ''' "P" while one waits for a checker, "D" for a draft, else "A". A strBrId of SAM_tBrMst
+        ''' narrows it to that branch's changes. blnFrmTbl and blnModTbl are accepted and not used.
         ''' </summary>
         Public Sub FnReturnRecStatusEnt(ByVal strKey As String, ByVal strLang As String, ByVal strMnuId As String, ByVal strKeyVal As String, ByRef ColnEntVar() As Collection,
                                         ByVal strOprtn As String, ByVal strBrId As String, ByVal blnFrmTbl As String, ByVal blnModTbl As String)
-            Dim dt As DataTable = DAComCon.FnQuery(strKey, "SELECT Status FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1", strMnuId, strKeyVal)
+            Dim dt As DataTable = DAComCon.FnQuery(strKey, "SELECT Status FROM SYS_tUnAuth WHERE MnuId = @p0 AND KeyVal = @p1 " &
+                "AND (BrId = @p2 OR @p2 NOT IN (SELECT BrID FROM SAM_tBrMst))", strMnuId, strKeyVal, If(strBrId, ""))
             Dim strStatus As String = "A"
             If dt.Rows.Count > 0 Then
                 strStatus = CStr(dt.Rows(0)(0))
@@ -60,6 +61,17 @@ Namespace DAL_WELNONO
             Dim objGen As New clsWELNONOGEN
             objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", strStatus)
         End Sub
+
+        ''' <summary>
+        ''' True for MC on a menu that needs a checker (SYS_tMenu.AuthReq): the DAL then keeps the
+        ''' record's data and marks it changed (SendToEdit "Y", LstModBy, LstModDt), and A writes
+        ''' the pending copy.
+        ''' </summary>
+        Public Shared Function FnMCWaitsForChecker(ByVal strKey As String, ByVal ColnEntVar() As Collection) As Boolean
+            Dim objGen As New clsWELNONOGEN
+            If objGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") <> "MC" Then Return False
+            Return New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized().FnChkApprv(strKey, objGen.FnRtnEntColValue(ColnEntVar, "evMnuId"))(0) = "-1"
+        End Function
 
     End Class
 

@@ -36,12 +36,12 @@ CREATE TABLE SYS_tSequence (
     PRIMARY KEY (Purpose, BrId)
 );
 
--- Changes waiting for a checker: Status 'P' pending, 'R' rejected.
+-- Changes waiting for a checker, one per menu, key and branch: Status 'P' pending, 'R' rejected.
 CREATE TABLE SYS_tUnAuth (
     UnAuthID INTEGER PRIMARY KEY AUTOINCREMENT,
     MnuId    TEXT NOT NULL,
     KeyVal   TEXT NOT NULL,
-    BrId     TEXT,
+    BrId     TEXT NOT NULL DEFAULT '',
     Descr    TEXT,
     XmlStr   TEXT,
     Status   TEXT NOT NULL DEFAULT 'P',
@@ -49,7 +49,7 @@ CREATE TABLE SYS_tUnAuth (
     CrtdDt   TEXT,
     LstModBy TEXT,
     LstModDt TEXT,
-    UNIQUE (MnuId, KeyVal)
+    UNIQUE (MnuId, KeyVal, BrId)
 );
 
 -- Drafts of screens; DraftID is the HDU_PK_ID that opens one.

@@ -291,8 +291,8 @@ Namespace OM_AgntEnt
                     strtxnflag = "Y"
 
                     ' "0" from FnChkApprv means this screen needs no checker, so the live row is
-                    ' updated directly. Otherwise the live row is still updated, and a pending
-                    ' copy is also inserted or refreshed in the unauthorized table.
+                    ' updated directly. Otherwise the DAL only marks the live row changed, and a
+                    ' pending copy is inserted or refreshed in the unauthorized table.
                     StrLclRet = objuna.FnChkApprv(struniqueid, strScreen)
 
                     If StrLclRet(0) = "0" Then    'UnAuthorized Process performed here

@@ -48,7 +48,8 @@ Namespace DAL_AgntEnt
         ''' <summary>
         ''' By the operation tag strMode (the two flags are not used): "R" marks the agent rejected;
         ''' "A" writes the approved copy with its approval columns and marks it approved; any other
-        ''' writes the modified agent. "0" and P019 when there is no such agent.
+        ''' writes the modified agent, or, for MC when the menu needs a checker, only marks it
+        ''' changed. "0" and P019 when there is no such agent.
         ''' </summary>
         Public Function FuncINS_SAgentUpdate(ByVal strUnqID As String, ByVal strXml As String, ByVal strAllowOverride As String, ByVal strFlag1 As String, ByVal strFlag2 As String, ByVal strMode As String) As String()
             Dim ColnEntVar() As Collection = Nothing
@@ -57,6 +58,9 @@ Namespace DAL_AgntEnt
             Dim n As Integer
             If strMode = "R" Then
                 n = DAComCon.FnExecute(strUnqID, "UPDATE INS_tAgentEnt SET Reject = 'Y' WHERE BrId = @p0 AND AgentID = @p1", row("BrId"), row("AgentID"))
+            ElseIf DAL_WELNONO.clsWELNONO.FnMCWaitsForChecker(strUnqID, ColnEntVar) Then
+                n = DAComCon.FnExecute(strUnqID, "UPDATE INS_tAgentEnt SET SendToEdit = 'Y', LstModBy = @p2, LstModDt = @p3 WHERE BrId = @p0 AND AgentID = @p1",
+                    row("BrId"), row("AgentID"), row("LSTMODBY"), row("LSTMODDT"))
             Else
                 n = DAComCon.FnUpdateRow(strUnqID, "INS_tAgentEnt", row, "BrId", "AgentID")
                 If strMode = "A" Then

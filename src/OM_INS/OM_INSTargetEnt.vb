@@ -422,13 +422,13 @@ Public Class OM_INSTargetEnt
 			If FuncRetArr(0) = "-1" Then
 				' Pending unauthorised entries for this menu and target are removed before the
 				' record itself.
-				FuncRetArr = objuna.FnDelUnAuthRecs(strUnqID, strMnuID, strScrMVal, strlang)
+				FuncRetArr = objuna.FnDelUnAuthRecs(strUnqID, strMnuID, strScrMVal, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("BrID")))
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 				If FuncRetArr(0) = "-1" Then
 					' FnDelete's status is not checked here. The outcome is set to "-1" and P002
 					' is reported.
-					FuncRetArr = objdal.FnDelete(strUnqID, StrTargetID)
+					FuncRetArr = objdal.FnDelete(strUnqID, StrTargetID, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("BrID")))
 					FuncRetArr(0) = "-1"
 					strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTDll.FNReadResource("P002", strlang, "MSG"), "")
 					FuncRetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)

@@ -27,18 +27,19 @@ Namespace BL_INS
             Return New String() {"-1", New StrManip().FnDSToXML(ds), ""}
         End Function
 
-        ''' <summary>Inserts the first table's row with the audit columns it carries.</summary>
+        ''' <summary>Inserts the first table's row with the audit columns it carries; P006.</summary>
         Public Function FnsInsTargetEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal strAllowOverride As String) As String()
             Dim ColnEntVar() As Collection = Nothing
             Dim strErrMsg As String = Nothing
             DAComCon.FnInsertRow(strUnqID, "INS_tTargetEnt", FnParse(strXml, ColnEntVar, strErrMsg))
-            Return New String() {"-1", strErrMsg, ""}
+            Return New String() {"-1", FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), ""}
         End Function
 
         ''' <summary>
         ''' By the operation tag: "R" marks the target rejected; "A" writes the approved record with
-        ''' its approval columns and marks it approved; any other writes the modified record.
-        ''' "0" and P019 when there is no such target.
+        ''' its approval columns and marks it approved; "MC" writes the modified record with P001,
+        ''' or, when the menu needs a checker, only marks it changed. "0" and P019 when there is no
+        ''' such target.
         ''' </summary>
         Public Function FnsUpdInsTargetEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal blnAllowOverride As Boolean) As String()
             Dim ColnEntVar() As Collection = Nothing
@@ -48,20 +49,27 @@ Namespace BL_INS
             Dim n As Integer
             If strOprtn = "R" Then
                 n = DAComCon.FnExecute(strUnqID, "UPDATE INS_tTargetEnt SET Reject = 'Y' WHERE TargetID = @p0 AND BrID = @p1", row("TargetID"), row("BrID"))
+            ElseIf DAL_WELNONO.clsWELNONO.FnMCWaitsForChecker(strUnqID, ColnEntVar) Then
+                n = DAComCon.FnExecute(strUnqID, "UPDATE INS_tTargetEnt SET SendToEdit = 'Y', LstModBy = @p2, LstModDt = @p3 WHERE TargetID = @p0 AND BrID = @p1",
+                    row("TargetID"), row("BrID"), row("LSTMODBY"), row("LSTMODDT"))
             Else
                 n = DAComCon.FnUpdateRow(strUnqID, "INS_tTargetEnt", row, "TargetID", "BrID")
                 If strOprtn = "A" Then
                     DAComCon.FnExecute(strUnqID, "UPDATE INS_tTargetEnt SET Approve = 'Y', Reject = 'N' WHERE TargetID = @p0 AND BrID = @p1", row("TargetID"), row("BrID"))
                 End If
             End If
-            If n > 0 Then Return New String() {"-1", strErrMsg, ""}
-            strErrMsg = New clsXMLMessage().FuncAppendMessage(strErrMsg, "P019", "VALIDATION",
-                New StrManip().FNReadResource("P019", New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
-            Return New String() {"0", strErrMsg, ""}
+            If n = 0 Then Return New String() {"0", FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), ""}
+            Return New String() {"-1", If(strOprtn = "MC", FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), ""}
         End Function
 
-        Public Function FnDelete(ByVal strUnqID As String, ByVal strTargetID As String) As String()
-            Dim n As Integer = DAComCon.FnExecute(strUnqID, "DELETE FROM INS_tTargetEnt WHERE TargetID = @p0", strTargetID)
+        Private Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
+            Return New clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
+                New StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
+        End Function
+
+        ''' <summary>Deletes the target of the branch.</summary>
+        Public Function FnDelete(ByVal strUnqID As String, ByVal strTargetID As String, ByVal strBrID As String) As String()
+            Dim n As Integer = DAComCon.FnExecute(strUnqID, "DELETE FROM INS_tTargetEnt WHERE TargetID = @p0 AND BrID = @p1", strTargetID, strBrID)
             Return New String() {If(n > 0, "-1", "0"), "", ""}
         End Function
 

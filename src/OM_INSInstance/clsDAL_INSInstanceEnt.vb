@@ -93,7 +93,7 @@ Public Class clsDAL_INSInstanceEnt
         Return New String() {"-1", If(dt.Rows.Count > 0, "-1", "0"), ""}
     End Function
 
-    ''' <summary>Inserts the account, with the audit columns it carries, and its nominees.</summary>
+    ''' <summary>Inserts the account, with the audit columns it carries, and its nominees; P006.</summary>
     Public Function FnsInsINSInstanceEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal strCusID As String, ByVal strBrID As String, ByVal strPrdID As String,
                                          ByVal strAcctID As String, ByVal strScrId As String, ByVal strTableName As String, ByVal blnAllowOverride As Boolean, ByVal strCusBrID As String) As String()
         Dim ColnEntVar() As Collection = Nothing
@@ -101,13 +101,14 @@ Public Class clsDAL_INSInstanceEnt
         Dim ds As DataSet = FnParse(strXml, ColnEntVar, strErrMsg)
         DAComCon.FnInsertRow(strUnqID, "INS_tInstEnt", ds.Tables("INS_tInstEnt").Rows(0))
         FnSaveNominees(strUnqID, ds, strBrID, strPrdID, strAcctID)
-        Return New String() {"-1", strErrMsg, strAcctID}
+        Return New String() {"-1", FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), strAcctID}
     End Function
 
     ''' <summary>
     ''' By the operation tag: "R" marks the account rejected; "D" deletes it with its nominee
-    ''' links; "A" writes the approved account and nominees and marks it approved; any other writes
-    ''' the modified account and nominees. "0" and P019 when there is no such account. Reject and
+    ''' links; "A" writes the approved account and nominees and marks it approved; "MC" writes the
+    ''' modified account and nominees with P001, or, when the menu needs a checker, only marks the
+    ''' account changed. "0" and P019 when there is no such account. Reject and
     ''' delete pass their override flag where the others pass the customer's branch.
     ''' </summary>
     Public Function FnsUpdINSInstanceEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal strCusID As String, ByVal strBrID As String, ByVal strPrdID As String,
@@ -124,16 +125,25 @@ Public Class clsDAL_INSInstanceEnt
                 DAComCon.FnExecute(strUnqID, "DELETE FROM DEP_tAcctNominLnk" & KeyWhere, strBrID, strPrdID, strAcctID)
                 n = DAComCon.FnExecute(strUnqID, "DELETE FROM INS_tInstEnt" & KeyWhere, strBrID, strPrdID, strAcctID)
             Case Else
+                If DAL_WELNONO.clsWELNONO.FnMCWaitsForChecker(strUnqID, ColnEntVar) Then
+                    Dim row As DataRow = ds.Tables("INS_tInstEnt").Rows(0)
+                    n = DAComCon.FnExecute(strUnqID, "UPDATE INS_tInstEnt SET SendToEdit = 'Y', LstModBy = @p3, LstModDt = @p4" & KeyWhere,
+                        strBrID, strPrdID, strAcctID, row("LSTMODBY"), row("LSTMODDT"))
+                    Exit Select
+                End If
                 n = DAComCon.FnUpdateRow(strUnqID, "INS_tInstEnt", ds.Tables("INS_tInstEnt").Rows(0), "BrID", "PrdID", "AcctID")
                 If n > 0 Then FnSaveNominees(strUnqID, ds, strBrID, strPrdID, strAcctID)
                 If strOprtn = "A" Then
                     DAComCon.FnExecute(strUnqID, "UPDATE INS_tInstEnt SET Approve = 'Y', Reject = 'N'" & KeyWhere, strBrID, strPrdID, strAcctID)
                 End If
         End Select
-        If n > 0 Then Return New String() {"-1", strErrMsg, strAcctID}
-        strErrMsg = New clsXMLMessage().FuncAppendMessage(strErrMsg, "P019", "VALIDATION",
-            New StrManip().FNReadResource("P019", New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
-        Return New String() {"0", strErrMsg, strAcctID}
+        If n = 0 Then Return New String() {"0", FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), strAcctID}
+        Return New String() {"-1", If(strOprtn = "MC", FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), strAcctID}
+    End Function
+
+    Private Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
+        Return New clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
+            New StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
     End Function
 
 End Class
