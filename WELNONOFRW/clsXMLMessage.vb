@@ -13,9 +13,11 @@ Namespace FRW.TTXMLMessage
     Public Class clsXMLMessage
 
         ''' <summary>
-        ''' Parses the envelope: ColnEntVar gets the ev variables and ds the DETAIL tables, with the
-        ''' screen schema's tables and columns first. A message buffer that holds no message takes
-        ''' the envelope's messages; one that holds messages is kept as it is.
+        ''' Parses the envelope: ColnEntVar gets the ev variables and ds the DETAIL tables. With a
+        ''' screen schema, ds holds the schema's tables and columns only, in its order, as a screen
+        ''' posts them; a schema table the envelope lacks holds one row of empty cells. A message
+        ''' buffer that holds no message takes the envelope's messages; one that holds messages is
+        ''' kept as it is.
         ''' </summary>
         Public Sub FuncGetXMLString(ByVal strXml As String, ByRef ColnEntVar() As Collection, ByRef ds As DataSet, ByRef strErrMsg As String, Optional ByVal strSchema As String = "")
             Dim root As XmlElement = FnLoad(strXml)
@@ -119,6 +121,18 @@ Namespace FRW.TTXMLMessage
         Private Shared Function FnReadDetail(ByVal root As XmlElement, ByVal strSchema As String) As DataSet
             Dim ds As DataSet = StrManip.FnReadDS(If(root Is Nothing, Nothing, root("DETAIL")), strSchema)
             ds.DataSetName = "DETAIL"
+            If String.IsNullOrWhiteSpace(strSchema) Then Return ds
+            Dim dsSchema As DataSet = StrManip.FnReadDS(Nothing, strSchema)
+            For Each dt As DataTable In ds.Tables.Cast(Of DataTable)().ToList()
+                If Not dsSchema.Tables.Contains(dt.TableName) Then
+                    ds.Tables.Remove(dt)
+                    Continue For
+                End If
+                For Each col As DataColumn In dt.Columns.Cast(Of DataColumn)().ToList()
+                    If Not dsSchema.Tables(dt.TableName).Columns.Contains(col.ColumnName) Then dt.Columns.Remove(col)
+                Next
+                If dt.Rows.Count = 0 Then dt.Rows.Add(dt.Columns.Cast(Of DataColumn)().Select(Function(c) CObj("")).ToArray())
+            Next
             Return ds
         End Function
 

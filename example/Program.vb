@@ -14,6 +14,9 @@ Module Program
             Console.Error.WriteLine("usage: example OMClass Method [arg | @requestfile]...")
             Return 2
         End If
+        ' The screens carry dd-MM-yyyy dates, which en-GB reads.
+        CultureInfo.DefaultThreadCurrentCulture = CultureInfo.GetCultureInfo("en-GB")
+        CultureInfo.CurrentCulture = CultureInfo.GetCultureInfo("en-GB")
         Dim omType As Type = GetType(WELNONO.DAL_Address).Assembly.GetTypes().First(Function(t) t.Name = args(0))
         Dim om As Object = Activator.CreateInstance(omType)
         Dim screens As String = Path.Combine(AppContext.BaseDirectory, "Screens", args(0))

@@ -33,17 +33,16 @@ Public Class FrameworkRulesTests
     Public Sub Envelope_RoundTripKeepsVariablesTablesColumnsAndMessages()
         Dim objMsg As New clsXMLMessage
         Dim objGen As New clsWELNONOGEN
-        Dim request As String = "<XMLMSG><ENTITYVAR><evBrId>01</evBrId></ENTITYVAR><DETAIL><TBLCONTROL><Grid>&lt;NewDataSet&gt;&lt;ITEMDET a=""1"" /&gt;&lt;/NewDataSet&gt;</Grid><Extra>x</Extra></TBLCONTROL>" &
-            "</DETAIL><ERRMSG></ERRMSG></XMLMSG>"
+        Dim request As String = "<XMLMSG><ENTITYVAR><evBrId>01</evBrId></ENTITYVAR><DETAIL><TBLCONTROL><Address>&lt;NewDataSet&gt;&lt;ITEMDET a=""1"" /&gt;&lt;/NewDataSet&gt;</Address><Extra>x</Extra></TBLCONTROL>" &
+            "<Other><a>1</a></Other></DETAIL><ERRMSG></ERRMSG></XMLMSG>"
         Dim coln() As Collection = Nothing
         Dim ds As DataSet = Nothing
         Dim msgs As String = Nothing
         objMsg.FuncGetXMLString(request, coln, ds, msgs, ScreenFile("OM_INSTargetEnt.xsd"))
         Assert.Equal("01", objGen.FnRtnEntColValue(coln, "EVBRID"))
-        Assert.Equal("INS_tTargetEnt", ds.Tables(0).TableName)
-        Assert.Equal(0, ds.Tables(0).Rows.Count)
-        Assert.Equal("Address|Grid|Extra", String.Join("|", ds.Tables("TBLCONTROL").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))
-        Assert.Equal("", CStr(ds.Tables("TBLCONTROL").Rows(0)("Address")))
+        Assert.Equal("INS_tTargetEnt|TBLCONTROL|TBLCONTROLDEF|DEP_tDDCEntity", String.Join("|", ds.Tables.Cast(Of DataTable).Select(Function(t) t.TableName)))
+        Assert.Equal("", CStr(ds.Tables("INS_tTargetEnt").Rows(0)("TargetID")))
+        Assert.Equal("Address", String.Join("|", ds.Tables("TBLCONTROL").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))
 
         objGen.FnChngEntColValues(coln, "evTASKNAME", DBNull.Value)
         msgs = objMsg.FuncAppendMessage(msgs, "P002", "Process", "Record deleted successfully", "")
@@ -55,9 +54,36 @@ Public Class FrameworkRulesTests
         objMsg.FuncGetXMLString(response, coln2, ds2, msgs2)
         Assert.Equal("", objGen.FnRtnEntColValue(coln2, "evTASKNAME"))
         Assert.Equal(objTDll.FnDSToXML(ds), objTDll.FnDSToXML(ds2))
-        Assert.Equal("<NewDataSet><ITEMDET a=""1"" /></NewDataSet>", CStr(ds2.Tables("TBLCONTROL").Rows(0)("Grid")))
+        Assert.Equal("<NewDataSet><ITEMDET a=""1"" /></NewDataSet>", CStr(ds2.Tables("TBLCONTROL").Rows(0)("Address")))
         Assert.Equal(msgs, msgs2)
         Assert.Equal(response, objMsg.FuncSetXMLString(coln2, ds2, msgs2))
+    End Sub
+
+    ''' <summary>The policy plan's M reply carries no TBLCONTROLDEF; the commission's M reply of a
+    ''' new entry waiting for a checker carries columns its schema does not declare.</summary>
+    <Fact>
+    Public Sub ModifyReplies_PostedAgainAsMC_SaveTheChange()
+        Sql("INSERT INTO SAM_tBrMst VALUES ('01', 'Main Branch'); INSERT INTO INS_tPrdMst VALUES ('LIFE', 'Life cover'); INSERT INTO SAM_tGLHead VALUES ('GL100', 'Premium income'); " &
+            "INSERT INTO INS_tInsCmpMst VALUES ('7', 'Star Life'); UPDATE SYS_tMenu SET AuthReq = 'Y' WHERE MnuId = 'INSCOMM'")
+        Dim env = Function(mnu As String, scr As String, tag As String, detail As String) "<XMLMSG><ENTITYVAR><evUsrId>U7</evUsrId><evMnuId>" & mnu & "</evMnuId><evScrId>" & scr &
+            "</evScrId><evDateTime>20261215093000</evDateTime><evLogDt>15-12-2026 09:30:00</evLogDt><evBrId>01</evBrId><evBusnsDt>15-12-2026</evBusnsDt><evOprtnTag>" & tag &
+            "</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang></ENTITYVAR><DETAIL>" & detail & "<TBLCONTROLDEF><HDU_PK_ID/></TBLCONTROLDEF></DETAIL><ERRMSG></ERRMSG></XMLMSG>"
+        Dim plan = Function(tag As String) env("INSPLN", "OM_INSPolcyPlan", tag, "<INS_tPolicyPlanEnt><PolicyID>1</PolicyID><BrID>01</BrID><PrdID>LIFE</PrdID><GLHeadId>GL100</GLHeadId>" &
+            "<PolicyNo>PN-77</PolicyNo><PremAmount>2500</PremAmount></INS_tPolicyPlanEnt><TBLCONTROL><OprBrdID/></TBLCONTROL>")
+        Dim planOM = Function() New OM_INSPolcyPlan With {.ScrXmlSchema = ScreenFile("OM_INSPolcyPlan.xsd"), .ScrXmlCaption = ScreenFile("OM_INSPolcyPlan.captions.xml")}
+        planOM().FnSetToDB(plan("NC"), False)
+        Dim planM As String = planOM().FnFetchFrmDB(plan("M"), False)(1)
+        Dim planMC() As String = planOM().FnSetToDB(planM.Replace("<evOprtnTag>M<", "<evOprtnTag>MC<").Replace(">2500<", ">3000<"), False)
+        Assert.Equal({"-1", "P001"}, {planMC(0), MsgIds(planMC(1)).Single()})
+        Assert.Equal("3000", Scalar("SELECT PremAmount FROM INS_tPolicyPlanEnt"))
+
+        Dim comm = Function(tag As String) env("INSCOMM", "OM_CommsnDetls", tag, "<INS_tCommDetails><BrID>01</BrID><PrdID>69</PrdID><BusnsDt>15-12-2026</BusnsDt><InsCmpID>7</InsCmpID>" &
+            "<DBrID>Main</DBrID><AcctID>1001</AcctID><Code>CM7</Code></INS_tCommDetails><TBLCONTROL><BusnsDate>15-12-2026</BusnsDate><GrdCommsn_GrdXml>&lt;NewDataSet&gt;&lt;ITEMDET SlNo=""1"" UPer=""4"" grdrecstatus=""N"" /&gt;&lt;/NewDataSet&gt;</GrdCommsn_GrdXml></TBLCONTROL>")
+        Dim commOM = Function() New OM_Insurance.OM_CommsnDetls With {.ScrXmlSchema = ScreenFile("OM_CommsnDetls.xsd"), .ScrXmlCaption = ScreenFile("OM_CommsnDetls.captions.xml")}
+        commOM().FnSetToDB(comm("NC"), False)
+        Dim commM As String = commOM().FnFetchFrmDB(comm("M"))(1)
+        Assert.Equal("-1", commOM().FnSetToDB(commM.Replace("<evOprtnTag>M<", "<evOprtnTag>MC<").Replace(">1001<", ">1002<"), False)(0))
+        Assert.Contains("<AcctID>1002</AcctID>", Scalar("SELECT XmlStr FROM SYS_tUnAuth WHERE MnuId = 'INSCOMM'"))
     End Sub
 
     <Fact>

@@ -71,6 +71,18 @@ Public Class OM_CommsnDetlsTests
     End Sub
 
     <Fact>
+    Public Sub FetchNew_ReadsDdMMyyyyDatesInTheExamplesCulture()
+        Dim saved As CultureInfo = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = CultureInfo.GetCultureInfo("en-GB")
+        Try
+            Assert.Equal("-1", NewOM().FnFetchFrmDB(Req("N").Replace("2026-12-15", "15-12-2026"))(0))
+            Assert.Equal({"V072"}, MsgIds(NewOM().FnFetchFrmDB(Req("N", dt:="14-12-2026").Replace("2026-12-15", "15-12-2026"))(1)))
+        Finally
+            CultureInfo.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AccountEvent_FillsThePolicyLabels_AndAnUnknownAccountAnswersV002()
         For Each tag As String In {"N", "M"}
             Dim res() As String = NewOM().FnCallFrmUIEvent(Req(tag), "TXTACCTID", "TextChanged")

@@ -202,7 +202,7 @@ Public Class OM_INSInstanceEntTests
         Assert.Equal("-1", res(0))
         Assert.Equal("Sita", Field(res(1), "ApplnLName"))
         Assert.Contains("Sita Street", Field(res(1), "NomineeAdd"))
-        Assert.Equal(3, XDocument.Parse(res(1)).Descendants("TBLOMTASK").Count())
+        Assert.Equal(3, XDocument.Parse(res(1)).Descendants("CTLID").Count(Function(e) e.Value <> ""))
     End Sub
 
     <Fact>

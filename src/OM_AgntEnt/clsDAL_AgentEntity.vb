@@ -17,7 +17,7 @@ Namespace DAL_AgntEnt
 
         Private Function FnParse(ByVal strXml As String, ByRef ColnEntVar() As Collection, ByRef strErrMsg As String) As DataSet
             Dim ds As DataSet = Nothing
-            Call New clsXMLMessage().FuncGetXMLString(strXml, ColnEntVar, ds, strErrMsg, ScrXmlSchema)
+            Call New clsXMLMessage().FuncGetXMLString(strXml, ColnEntVar, ds, strErrMsg)
             Return ds
         End Function
 
