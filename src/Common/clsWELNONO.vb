@@ -5,7 +5,8 @@ Namespace DAL_WELNONO
 
     ''' <summary>
     ''' Business support of every screen: the lists that SYS_tListDef defines by purpose, the
-    ''' record status of a screen's record, and the connection string.
+    ''' record status of a screen's record, the connection string, and for the DALs the message
+    ''' texts and whether an MC waits for a checker.
     ''' </summary>
     Public Class clsWELNONO
 
@@ -61,6 +62,12 @@ Namespace DAL_WELNONO
             Dim objGen As New clsWELNONOGEN
             objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", strStatus)
         End Sub
+
+        ''' <summary>Adds the message of the id, in the session's language, to the messages.</summary>
+        Public Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
+            Return New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
+                New WELNONOFRW.FRW.TTDeveloper.StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
+        End Function
 
         ''' <summary>
         ''' True for MC on a menu that needs a checker (SYS_tMenu.AuthReq): the DAL then keeps the

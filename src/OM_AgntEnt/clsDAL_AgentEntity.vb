@@ -21,11 +21,6 @@ Namespace DAL_AgntEnt
             Return ds
         End Function
 
-        Private Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
-            Return New clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
-                New StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
-        End Function
-
         Private Shared Function FnXml(ByVal ParamArray tables() As DataTable) As String
             Dim ds As New DataSet("NewDataSet")
             ds.Tables.AddRange(tables)
@@ -42,7 +37,7 @@ Namespace DAL_AgntEnt
             DAComCon.FnInsertRow(strUnqID, "INS_tAgentEnt", row)
             DAComCon.FnExecute(strUnqID, "UPDATE INS_tAgentEnt SET Approve = @p2, Reject = 'N', CrtdBy = @p3, CrtdDt = @p4 WHERE BrId = @p0 AND AgentID = @p1",
                 row("BrId"), row("AgentID"), strApprove, objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"), objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
-            Return New String() {"-1", FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), ""}
+            Return New String() {"-1", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), ""}
         End Function
 
         ''' <summary>
@@ -68,7 +63,7 @@ Namespace DAL_AgntEnt
                 End If
             End If
             If n > 0 Then Return New String() {"-1", strErrMsg, ""}
-            Return New String() {"0", FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), ""}
+            Return New String() {"0", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), ""}
         End Function
 
         ''' <summary>
@@ -111,7 +106,7 @@ Namespace DAL_AgntEnt
             Dim ds As DataSet = FnParse(strXml, ColnEntVar, strErrMsg)
             Dim row As DataRow = ds.Tables("INS_tAgentEnt").Rows(0)
             Dim n As Integer = DAComCon.FnExecute(strUnqID, "DELETE FROM INS_tAgentEnt WHERE BrId = @p0 AND AgentID = @p1", row("BrId"), row("AgentID"))
-            strErrMsg = If(n > 0, FnMessage(strErrMsg, ColnEntVar, "P002", "PROCESS"), FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"))
+            strErrMsg = If(n > 0, DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P002", "PROCESS"), DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"))
             Return New String() {If(n > 0, "-1", "0"), New clsXMLMessage().FuncSetXMLString(ColnEntVar, ds, strErrMsg), ""}
         End Function
 

@@ -32,7 +32,7 @@ Namespace BL_INS
             Dim ColnEntVar() As Collection = Nothing
             Dim strErrMsg As String = Nothing
             DAComCon.FnInsertRow(strUnqID, "INS_tTargetEnt", FnParse(strXml, ColnEntVar, strErrMsg))
-            Return New String() {"-1", FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), ""}
+            Return New String() {"-1", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), ""}
         End Function
 
         ''' <summary>
@@ -58,13 +58,8 @@ Namespace BL_INS
                     DAComCon.FnExecute(strUnqID, "UPDATE INS_tTargetEnt SET Approve = 'Y', Reject = 'N' WHERE TargetID = @p0 AND BrID = @p1", row("TargetID"), row("BrID"))
                 End If
             End If
-            If n = 0 Then Return New String() {"0", FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), ""}
-            Return New String() {"-1", If(strOprtn = "MC", FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), ""}
-        End Function
-
-        Private Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
-            Return New clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
-                New StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
+            If n = 0 Then Return New String() {"0", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), ""}
+            Return New String() {"-1", If(strOprtn = "MC", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), ""}
         End Function
 
         ''' <summary>Deletes the target of the branch.</summary>

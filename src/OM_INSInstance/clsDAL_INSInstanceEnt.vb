@@ -101,7 +101,7 @@ Public Class clsDAL_INSInstanceEnt
         Dim ds As DataSet = FnParse(strXml, ColnEntVar, strErrMsg)
         DAComCon.FnInsertRow(strUnqID, "INS_tInstEnt", ds.Tables("INS_tInstEnt").Rows(0))
         FnSaveNominees(strUnqID, ds, strBrID, strPrdID, strAcctID)
-        Return New String() {"-1", FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), strAcctID}
+        Return New String() {"-1", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P006", "PROCESS"), strAcctID}
     End Function
 
     ''' <summary>
@@ -137,13 +137,8 @@ Public Class clsDAL_INSInstanceEnt
                     DAComCon.FnExecute(strUnqID, "UPDATE INS_tInstEnt SET Approve = 'Y', Reject = 'N'" & KeyWhere, strBrID, strPrdID, strAcctID)
                 End If
         End Select
-        If n = 0 Then Return New String() {"0", FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), strAcctID}
-        Return New String() {"-1", If(strOprtn = "MC", FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), strAcctID}
-    End Function
-
-    Private Shared Function FnMessage(ByVal strErrMsg As String, ByVal ColnEntVar() As Collection, ByVal strMsgId As String, ByVal strType As String) As String
-        Return New clsXMLMessage().FuncAppendMessage(strErrMsg, strMsgId, strType,
-            New StrManip().FNReadResource(strMsgId, New clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"), "")
+        If n = 0 Then Return New String() {"0", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P019", "VALIDATION"), strAcctID}
+        Return New String() {"-1", If(strOprtn = "MC", DAL_WELNONO.clsWELNONO.FnMessage(strErrMsg, ColnEntVar, "P001", "PROCESS"), strErrMsg), strAcctID}
     End Function
 
 End Class
