@@ -1017,9 +1017,10 @@ Public Class OM_INSInstanceEnt
                 ' The pending unauthorised entries for this key are cleared before the entity
                 ' update. If clearing fails, nothing is updated.
                 If StrRetVal(0) = "-1" Then
-                    objdal.FnsUpdINSInstanceEnt(strUnqID, XMLStr, strCusID, strBrID, strPrdID, strAcctID, StrScrId, StrTableName, allowoverride, False)
-                    StrRetVal(0) = "-1"  ' For Querry Execution verification, there is no meaning from Message Parameter point of view.
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTTDepr.FNReadResource("P002", strlang, "MSG"), "")
+                    ' The DAL's status decides the commit below; its P019 replaces the messages when
+                    ' there was no such account.
+                    StrRetVal = objdal.FnsUpdINSInstanceEnt(strUnqID, XMLStr, strCusID, strBrID, strPrdID, strAcctID, StrScrId, StrTableName, allowoverride, False)
+                    If StrRetVal(0) = "-1" Then strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTTDepr.FNReadResource("P002", strlang, "MSG"), "") Else strerrmsg = StrRetVal(1)
                     StrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
                 Else
                     StrRetVal(0) = "0"

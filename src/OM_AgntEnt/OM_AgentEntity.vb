@@ -275,9 +275,7 @@ Namespace OM_AgntEnt
                     strerrmsg = StrLclRet(1)
                     objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTASKNAME", "LowLevel")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    ' This always reports "-1" to the caller. Whether the work was committed or
-                    ' rolled back is carried only by the messages in element 1.
-                    StrLclRet(0) = "-1"
+                    ' Element 0 is the insert's status, so a rolled-back save is reported as such.
                     Return StrLclRet
 
 
@@ -312,10 +310,10 @@ Namespace OM_AgntEnt
                             FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
 
                             StrLclRet = objdal.FuncINS_SAgentUpdate(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, dsby, strerrmsg), allowoverride, AutoAppv, resStat1, Mode)
-                            ' This overwrites the update's status, so the commit below depends
-                            ' only on the unauthorized insert (or on the FnUpdateUnAuth call in
-                            ' the other branch).
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strScreen, strScrMnVal, strbrid, strAgentLName, strCrtdBy, strCrtdDt, strscreenxml)
+                            ' The pending copy is written only when the update succeeded (here and
+                            ' with FnUpdateUnAuth in the other branch), so the commit below
+                            ' depends on both.
+                            If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnInsertUnAuth(struniqueid, strScreen, strScrMnVal, strbrid, strAgentLName, strCrtdBy, strCrtdDt, strscreenxml)
                         Else 'Rec existing so updating in UnAuthorized table
                             dsby = ds.Copy
                             FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
@@ -323,7 +321,7 @@ Namespace OM_AgntEnt
 
                             StrLclRet = objdal.FuncINS_SAgentUpdate(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, dsby, strerrmsg), allowoverride, AutoAppv, resStat1, Mode)
 
-                            StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strScreen, strScrMnVal, strbrid, strAgentLName, strscreenxml, strCrtdBy, strCrtdDt)
+                            If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strScreen, strScrMnVal, strbrid, strAgentLName, strscreenxml, strCrtdBy, strCrtdDt)
                         End If
                     End If
                     If StrLclRet(0) = "-1" Then

@@ -426,20 +426,17 @@ Public Class OM_INSTargetEnt
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 				If FuncRetArr(0) = "-1" Then
-					' FnDelete's status is not checked here. The outcome is set to "-1" and P002
-					' is reported.
+					' FnDelete's status is the outcome; P002 is reported when it deleted the target.
 					FuncRetArr = objdal.FnDelete(strUnqID, StrTargetID, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("BrID")))
-					FuncRetArr(0) = "-1"
-					strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTDll.FNReadResource("P002", strlang, "MSG"), "")
+					If FuncRetArr(0) = "-1" Then strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTDll.FNReadResource("P002", strlang, "MSG"), "")
 					FuncRetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
 				Else
 					FuncRetArr(0) = "0"
-					'allow the commit if ONLY when something goes wrong in that function it self
+					'something went wrong in that function it self, so the delete is rolled back
 					' and this ideally should not happen
 					strerrmsg = FuncRetArr(1) 'this will be append msg 
 					FuncRetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
 				End If
-                objtxn.FuncCommitTransaction(strUnqID)
 				If FuncRetArr(0) = "-1" Then
 					objtxn.FuncCommitTransaction(strUnqID)
 					FuncRetArr1(0) = "-1"
