@@ -63,12 +63,12 @@ Partial Public Class OM_INSPremColnDetls
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
+            ConStr = objBConfg.GetCnStr
             objDATxn.FuncCreateConnection(strUnqID, ConStr)
 
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
             StrScrHID = ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
 
-            ConStr = objBConfg.GetCnStr
             StrMnuId = objBSyGen.FnRtnEntColValue(HeaderCol, "evMnuId")
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
@@ -106,7 +106,7 @@ Partial Public Class OM_INSPremColnDetls
                         StrErrMsg = Ret(1)
                         Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
-                    Ret = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, strOPRTN)
+                    Ret = ObjBL.FnChkBusnDt(StrScrDID, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, strOPRTN)
                     If Ret(0) = "-1" Then
                         StrErrMsg = Ret(1)
                         Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
@@ -133,17 +133,17 @@ Partial Public Class OM_INSPremColnDetls
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, BrID, StrErrMsg, StrLang, 1)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, SchmCode, StrErrMsg, StrLang, 2)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, SubSchmCode, StrErrMsg, StrLang, 3)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
                     Ret = ObjBL.FnChkBusnDt(StrScrDID, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, strOPRTN)
                     If Ret(0) = "0" Then
@@ -223,18 +223,18 @@ Partial Public Class OM_INSPremColnDetls
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, BrID, StrErrMsg, StrLang, 1)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, SchmCode, StrErrMsg, StrLang, 2)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
 
                     Ret = ObjBL.FnChk_BrdPrdAcct(StrScrDID, SubSchmCode, StrErrMsg, StrLang, 3)
                     If Ret(0) = "0" Then
                         StrErrMsg = Ret(1)
-                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Ret(0) = "0" : Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
                     End If
                     Ret = ObjBL.FnChkBusnDt(StrScrDID, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, strOPRTN)
                     If Ret(0) = "0" Then
@@ -292,6 +292,7 @@ Partial Public Class OM_INSPremColnDetls
             Throw
         Finally
             ObjDB.FuncCloseConnection(StrScrDID)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 
@@ -322,21 +323,30 @@ Partial Public Class OM_INSPremColnDetls
             SubSchmCode = ds.Tables(0).Rows(0).Item(6)
             StrAcct = strBrCode + "|" + strBrName + "|" + Schm_Code + "|" + SubSchmCode
 
+            ConStr = objBConfg.GetCnStr
             Objdat.FuncCreateConnection(StrScrDID, ConStr)
             Objdat.FuncBeginTransaction(StrScrDID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             objDAL.ScrXmlSchema = ScrXmlSchema
             StrRet = objAuth.FnDelUnAuthRecs(StrScrDID, StrMnuId, StrAcct, StrBrId)
             If StrRet(0) = "-1" Then
-                objDAL.FnDelete(StrScrDID, strBrCode, strBrName, Schm_Code, SubSchmCode)
-                StrRet(0) = "-1"
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
+                StrRet = objDAL.FnDelete(StrScrDID, strBrCode, strBrName, Schm_Code, SubSchmCode)
+                If StrRet(0) = "-1" Then
+                    StrMsgId = "P002"
+                Else
+                    StrMsgId = "P019"
+                End If
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "Process", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
             Else
                 StrRet(0) = "0"
                 StrErrMsg = StrRet(1)
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
             End If
-            Objdat.FuncCommitTransaction(StrScrDID)
+            If StrRet(0) = "-1" Then
+                Objdat.FuncCommitTransaction(StrScrDID)
+            Else
+                Objdat.FuncRollbackTransaction(StrScrDID)
+            End If
             Return StrRet
         Catch Exp As Exception
             Objdat.FuncRollbackTransaction(StrScrDID)
@@ -383,7 +393,7 @@ Partial Public Class OM_INSPremColnDetls
             ReturnString(0) = "-1"
             ObjBL.ScrXmlCaption = _ScrXmlCaption
             ObjBL.ScrXmlSchema = _ScrXmlSchema
-            objDATxn.FuncCreateConnection(strUnqID, strConn)
+            objDATxn.FuncCreateConnection(strUnqID, ConStr)
             Select Case Operation
                 Case "NC"
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, BrID, StrErrMsg, StrLang, 11)
@@ -404,15 +414,19 @@ Partial Public Class OM_INSPremColnDetls
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
                     End If
-                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, strOPRTN)
+                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "-1" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0" : ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
                     Else
                         FnInsert()
-                        ReturnString(0) = "-1"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                        If ErrorFlag = 0 Then
+                            ReturnString(0) = "-1" : StrMsgId = "P006"
+                        Else
+                            ReturnString(0) = "0" : StrMsgId = "E001"
+                        End If
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
                     End If
 
                 Case "MC"
@@ -434,7 +448,7 @@ Partial Public Class OM_INSPremColnDetls
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
                     End If
-                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, strOPRTN)
+                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "0" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
@@ -462,8 +476,10 @@ Partial Public Class OM_INSPremColnDetls
 
         Catch ex As Exception
             ObjDB.FuncRollbackTransaction(UniqueId)
+            Throw
         Finally
             ObjDB.FuncCloseConnection(UniqueId)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -471,7 +487,7 @@ Partial Public Class OM_INSPremColnDetls
         Dim dsHdr As New DataSet
         Dim dsc As DataSet
         Dim ConStr As String
-        Dim StrMnuId, StrUsrId, StrLogDt As String
+        Dim StrMnuId, StrUsrId, StrLogDt, StrUnqNo As String
         Dim RetString(2) As String
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsobj, StrErrMsg, _ScrXmlSchema)
@@ -487,7 +503,7 @@ Partial Public Class OM_INSPremColnDetls
             StrMnuId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
             StrUsrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
             StrLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            Dim StrUnqNo As String = StrMnuId & StrUsrId & StrLogDt
+            StrUnqNo = StrMnuId & StrUsrId & StrLogDt
             ObjDB.FuncCreateConnection(StrUnqNo, ConStr)
             RetString = objDAL.FnGetPrdID_HB(StrUnqNo, StrMnuId)
             If RetString(0) = "-1" Then
@@ -505,6 +521,9 @@ Partial Public Class OM_INSPremColnDetls
 
         Catch ex As Exception
             Throw
+        Finally
+            ObjDB.FuncCloseConnection(StrUnqNo)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
     ''' <summary>
@@ -543,8 +562,8 @@ Partial Public Class OM_INSPremColnDetls
     Public Function FnAppenMsgSet(ByRef StrXML As String, ByVal StrBtnType As String, _
                                   ByVal StrDefFocus As String, ByVal StrDefEvent As String)
         Try
-            StrXML = Replace(StrXML, "</ERRMSG>", "")
             If StrBtnType <> "" Then
+                StrXML = Replace(StrXML, "</ERRMSG>", "")
                 StrXML = StrXML & "<MSGBOXSET>" _
                     & "<BTNTYPE>" & StrBtnType & "</BTNTYPE>" _
                     & "<DEFFOCUS>" & StrDefFocus & "</DEFFOCUS>" _
@@ -725,6 +744,7 @@ Partial Public Class OM_INSPremColnDetls
                 StrAC = objDAL.FnGetHeadDetails(StrScrDID, StrGL, StrErrMsg, StrLang)
                 If StrAC(0) = "-1" Then
                     dsDet = objthedll.FnXMLToDS(StrAC(1), "")
+                    ds.Tables("INS_tPremCollDet").Rows(0)("GLHeadName") = dsDet.Tables(0).Rows(0)("GLHeadName")
                     StrAC(0) = "-1" : StrAC(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                 Else
                     If Len(StrGL) = 0 Then
@@ -773,12 +793,7 @@ Partial Public Class OM_INSPremColnDetls
                     StrUnauth = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
                     If StrUnauth(0) = "0" Then
                         StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
-                        If StrUnauth(0) = "-1" Then
-                            StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
-                            If StrUnauth(0) <> "-1" Then
-                                StrRecStatus = "0"
-                            End If
-                        Else
+                        If StrUnauth(0) <> "-1" Then
                             StrRecStatus = "0"
                         End If
                     Else
@@ -840,7 +855,7 @@ Partial Public Class OM_INSPremColnDetls
         Else
             StrMsgId = "E001"
         End If
-        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
     End Function
 
     Public Function FnApprove() As String
@@ -875,7 +890,7 @@ Partial Public Class OM_INSPremColnDetls
                     StrMsgId = "P007"
                 End If
             End If
-            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
         Catch Exp As Exception
             Throw
         End Try

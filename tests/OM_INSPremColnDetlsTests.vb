@@ -43,7 +43,7 @@ Public Class OM_INSPremColnDetlsTests
     Public Sub InitPage_FillsTheBranchTheBusinessDateAndTheMenusProduct()
         Sql("UPDATE SYS_tMenu SET PrdID = 'LIFE' WHERE MnuId = 'INSPRM'")
         Dim res() As String = NewOM().FnInitPage(Req("", brId:="", prdId:="", dt:=""), False)
-        Call New DAComCon().FuncCloseConnection("INSPRMU720261215093000")   ' the screen leaves it open for its next request
+        Assert.False(New DAComCon().FuncCloseConnection("INSPRMU720261215093000"))   ' the screen closed it
         Assert.Equal("-1", res(0))
         Assert.Equal("01|LIFE|15-12-2026|15-12-2026", Field(res(1), "BrID") & "|" & Field(res(1), "PrdID") & "|" & Field(res(1), "BusnsDt") & "|" & Field(res(1), "HdnBusnsDt"))
     End Sub
@@ -123,11 +123,16 @@ Public Class OM_INSPremColnDetlsTests
         Assert.Contains("P002", MsgIds(res(1)))
         Assert.Null(Coll("1"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSPRM'"))
+        Dim again() As String = NewOM().FnDeleteFrmDB(Req("D"), False)
+        Assert.Equal("0", again(0))
+        Assert.Equal({"P019"}, MsgIds(again(1)))
     End Sub
 
     <Fact>
     Public Sub GLHeadEvent_LooksUpTheScreensGLHead()
-        Assert.Equal("-1", NewOM().FnCallFrmUIEvent(Req(""), "TXTGLHeadId", "TextChanged")(0))
+        Dim found() As String = NewOM().FnCallFrmUIEvent(Req(""), "TXTGLHeadId", "TextChanged")
+        Assert.Equal("-1", found(0))
+        Assert.Equal("Premium income", Field(found(1), "GLHeadName"))
         Dim unknown() As String = NewOM().FnCallFrmUIEvent(Req("", glHead:="GL999"), "TXTGLHeadId", "TextChanged")
         Assert.Equal("0", unknown(0))
         Assert.Equal({"V025"}, MsgIds(unknown(1)))
@@ -166,6 +171,24 @@ Public Class OM_INSPremColnDetlsTests
         Dim saved() As String = NewOM().FnSetToDB(Req("MC"), False)
         Assert.Equal("0", saved(0))
         Assert.Null(Coll("1"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyAndView_OfACollectionWhoseBranchIsNoLongerValid_StopWithV002()
+        NewOM().FnSetToDB(Req("NC"), False)
+        Sql("DELETE FROM SAM_tBrMst")
+        For Each tag As String In {"M", "V"}
+            Dim res() As String = NewOM().FnFetchFrmDB(Req(tag, ""), False)
+            Assert.Equal("0", res(0))
+            Assert.Equal({"V002"}, MsgIds(res(1)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AppenMsgSet_WithoutAButtonLeavesTheMessagesWhole()
+        Dim msgs As String = "<ERRMSG><MSG><MSGID>P019</MSGID></MSG></ERRMSG>"
+        NewOM().FnAppenMsgSet(msgs, "", "", "")
+        Assert.Equal("P019", XElement.Parse(msgs).Element("MSG").Element("MSGID").Value)
     End Sub
 
     <Fact>
