@@ -212,7 +212,7 @@ Partial Public Class OM_INSArrearsDetls
                         ds = objthedll.FnXMLToDS(AuthRet(1), "")
                         ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")
 
-                        objDALBSy.FnReturnRecStatusEnt(strUniqueKey, StrLang, StrMnuId, strAcctDetFinal, HeaderCol, strOPRTN, StrPrdFB, "N", "N")
+                        objDALBSy.FnReturnRecStatusEnt(strUniqueKey, StrLang, StrMnuId, strAcctDetFinal, HeaderCol, strOPRTN, StrBrId, "N", "N")
 
 
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
@@ -234,7 +234,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChk_BrdPrdAcct(strUniqueKey, StrPrdFB, StrErrMsg, StrLang, 2)
@@ -242,7 +242,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChk_BrdPrdAcct(strUniqueKey, StrSGLHeadId, StrErrMsg, StrLang, 3)
@@ -250,7 +250,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChkPolcyNo(strUniqueKey, strRefPolid, StrErrMsg, StrLang)
@@ -327,7 +327,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChk_BrdPrdAcct(strUniqueKey, StrPrdFB, StrErrMsg, StrLang, 2)
@@ -335,7 +335,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChk_BrdPrdAcct(strUniqueKey, StrSGLHeadId, StrErrMsg, StrLang, 3)
@@ -343,7 +343,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = AuthRet(1)
                         AuthRet(0) = "0"
                         AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return AuthRet
                     End If
 
                     AuthRet = ObjBL.FnChkPolcyNo(strUniqueKey, strRefPolid, StrErrMsg, StrLang)
@@ -383,6 +383,7 @@ Partial Public Class OM_INSArrearsDetls
             Throw
         Finally
             ObjDB.FuncCloseConnection(strUniqueKey)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 
@@ -538,18 +539,18 @@ Partial Public Class OM_INSArrearsDetls
                 Case "NC"
 
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strSGLHeadId, StrErrMsg, StrLang, 3)
+                    If ReturnString(0) = "0" Then
+                        StrErrMsg = ReturnString(1)
+                        ReturnString(0) = "0"
+                        ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
+                        Return ReturnString
+                    End If
+                    ReturnString = ObjBL.FnChkPolcyNo(UniqueId, strRefPolid, StrErrMsg, StrLang)
                     If ReturnString(0) = "-1" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
-                        ReturnString = ObjBL.FnChkPolcyNo(UniqueId, strRefPolid, StrErrMsg, StrLang)
-                        If ReturnString(0) = "-1" Then
-                            StrErrMsg = ReturnString(1)
-                            ReturnString(0) = "0"
-                            ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
-                            Return ReturnString
-                        End If
-
+                        Return ReturnString
                     End If
 
                     FnInsert()                                                                                      'Insert Procedure
@@ -563,7 +564,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
-
+                        Return ReturnString
                     End If
 
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strPrdFB, StrErrMsg, StrLang, 2)
@@ -571,7 +572,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
-
+                        Return ReturnString
                     End If
 
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strSGLHeadId, StrErrMsg, StrLang, 3)
@@ -579,7 +580,7 @@ Partial Public Class OM_INSArrearsDetls
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
-
+                        Return ReturnString
                     End If
 
                     ReturnString = ObjBL.FnChkPolcyNo(UniqueId, strRefPolid, StrErrMsg, StrLang)
@@ -615,9 +616,10 @@ Partial Public Class OM_INSArrearsDetls
             Return ReturnString
         Catch ex As Exception
             ObjDB.FuncRollbackTransaction(UniqueId)                                             'RollBack Transaction
-
+            Throw
         Finally
             ObjDB.FuncCloseConnection(UniqueId)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -646,7 +648,6 @@ Partial Public Class OM_INSArrearsDetls
             ConStr = objBConfg.GetCnStr           'Get Connection string
             ObjDB.FuncCreateConnection(strUniqueKey, ConStr)      'TO open Connection
             s = obj.FnGetPrdId(strUniqueKey, StrMnuId)
-            ObjDB.FuncCloseConnection(strUniqueKey)
             If s.Tables(0).Rows.Count <> 0 Then
                 dsobj.Tables("INS_tArrearDetails").Rows(0)("PrdID") = s.Tables(0).Rows(0).Item(0)
                 dsobj.Tables("INS_tArrearDetails").Rows(0)("DPrdID") = s.Tables(0).Rows(0).Item(1)
@@ -657,6 +658,8 @@ Partial Public Class OM_INSArrearsDetls
         Catch e As Exception
 
             Throw
+        Finally
+            ObjDB.FuncCloseConnection(strUniqueKey)
         End Try
 
     End Function
@@ -698,8 +701,8 @@ Partial Public Class OM_INSArrearsDetls
     Public Function FnAppenMsgSet(ByRef StrXML As String, ByVal StrBtnType As String, ByVal StrDefFocus As String, ByVal StrDefEvent As String)
 
         Try
-            StrXML = Replace(StrXML, "</ERRMSG>", "")
             If StrBtnType <> "" Then
+                StrXML = Replace(StrXML, "</ERRMSG>", "")
                 StrXML = StrXML & "<MSGBOXSET><BTNTYPE>" & StrBtnType & "</BTNTYPE><DEFFOCUS>" & StrDefFocus & "</DEFFOCUS><DEFEVENT>" & StrDefEvent & "</DEFEVENT></MSGBOXSET></ERRMSG>"
             End If
         Catch
@@ -982,17 +985,7 @@ Partial Public Class OM_INSArrearsDetls
 
                         strRetArr = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, xmlString)
 
-                        If strRetArr(0) = "-1" Then
-
-                            strRetArr = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, xmlString)
-
-                            If strRetArr(0) <> "-1" Then
-
-                                status = "0"
-
-                            End If
-
-                        Else
+                        If strRetArr(0) <> "-1" Then
 
                             status = "0"
 

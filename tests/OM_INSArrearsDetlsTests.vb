@@ -64,7 +64,7 @@ Public Class OM_INSArrearsDetlsTests
     End Sub
 
     <Fact>
-    Public Sub ViewModify_ShowTheStoredEntry_SaveTheChange_AndAnUnknownReferenceIsNotFound()
+    Public Sub ViewModify_ShowTheStoredEntry_SaveTheChange_AndStopOnAnUnknownReferenceOrAccount()
         NewOM().FnSetToDB(Req("NC"), False)
         Dim view() As String = NewOM().FnFetchFrmDB(Req("V"), False)
         Assert.Equal("-1", view(0))
@@ -78,6 +78,14 @@ Public Class OM_INSArrearsDetlsTests
         Dim unknown() As String = NewOM().FnFetchFrmDB(Req("V", refPol:="PR-9"), False)
         Assert.Equal("0", unknown(0))
         Assert.Equal({"P019"}, MsgIds(unknown(1)))
+
+        Dim badSave() As String = NewOM().FnSetToDB(Req("MC", "9", amt:="1900"), False)
+        Assert.Equal("0|V002", badSave(0) & "|" & String.Join(",", MsgIds(badSave(1))))
+        Sql("INSERT INTO INS_tArrearDetails (BrID, PrdID, AcctID, RefPolID) VALUES ('01', 'LIFE', '9', 'PR-9')")
+        For Each tag As String In {"V", "M"}
+            Dim badFetch() As String = NewOM().FnFetchFrmDB(Req(tag, "9", "PR-9"), False)
+            Assert.Equal("0|V002", badFetch(0) & "|" & String.Join(",", MsgIds(badFetch(1))))
+        Next
     End Sub
 
     <Fact>
@@ -86,10 +94,13 @@ Public Class OM_INSArrearsDetlsTests
         NeedChecker()
         NewOM().FnSetToDB(Req("MC", amt:="1800"), False)
         Assert.Equal("1200|Y", Entry("OverDueAmt || '|' || SendToEdit"))
+        ' Another branch's rejected change of the same entry is not this branch's status.
+        Sql("INSERT INTO SYS_tUnAuth (MnuId, KeyVal, BrId, XmlStr, Status) VALUES ('INSARR', '01|LIFE|1', '00', '', 'R')")
         For Each tag As String In {"N", "M"}
             Dim fetched() As String = NewOM().FnFetchFrmDB(Req(tag), False)
             Assert.Equal("1800|P|Y", Field(fetched(1), "OverDueAmt") & "|" & Field(fetched(1), "evRecStatus") & "|" & Field(fetched(1), "evRecModifiedStatus"))
         Next
+        Sql("DELETE FROM SYS_tUnAuth WHERE BrId = '00'")
         Dim hdu As String = Scalar("SELECT UnAuthID FROM SYS_tUnAuth WHERE MnuId = 'INSARR'")
         Dim pending() As String = NewOM().FnFetchFrmDB(Req("U", user:="U8", hdu:=hdu), False)
         Assert.Equal("1800", Field(pending(1), "OverDueAmt"))
@@ -133,12 +144,22 @@ Public Class OM_INSArrearsDetlsTests
     End Sub
 
     <Fact>
-    Public Sub SaveNew_OfAReferenceThatHasAnEntry_IsRefused()
+    Public Sub SaveNew_OfAReferenceThatHasAnEntry_OrOfAnUnknownAccount_IsRefused()
         NewOM().FnSetToDB(Req("NC"), False)
         Dim res() As String = NewOM().FnSetToDB(Req("NC", amt:="9999"), False)
         Assert.Equal("0", res(0))
         Assert.Equal({"V110"}, MsgIds(res(1)))
         Assert.Equal("1200", Entry("OverDueAmt"))
+        Dim unknown() As String = NewOM().FnSetToDB(Req("NC", "9", "PR-9"), False)
+        Assert.Equal("0|V002", unknown(0) & "|" & String.Join(",", MsgIds(unknown(1))))
+        Assert.Null(Scalar("SELECT 1 FROM INS_tArrearDetails WHERE AcctID = '9'"))
+    End Sub
+
+    <Fact>
+    Public Sub AppenMsgSet_WithoutAButton_LeavesTheMessagesWhole()
+        Dim msgs As String = "<ERRMSG><MSG><MSGID>P019</MSGID></MSG></ERRMSG>"
+        NewOM().FnAppenMsgSet(msgs, "", "", "")
+        Assert.Equal("<ERRMSG><MSG><MSGID>P019</MSGID></MSG></ERRMSG>", msgs)
     End Sub
 
     <Fact>
