@@ -69,8 +69,8 @@ Public Class OM_ClaimDetlsTests
         Dim unknown() As String = NewOM().FnCallFrmUIEvent(Req("N", acctId:="999"), "TXTACCTID", "TextChanged")
         Assert.Equal("0", unknown(0))
         Assert.Contains("V269", MsgIds(unknown(1)))
-        ' The event leaves its connection open; close it so the next test's request key starts afresh.
-        Call New DAComCon().FuncCloseConnection("U7OM_ClaimDetls20261215093000")
+        ' The event closes its connection, so there is none left to close.
+        Assert.False(New DAComCon().FuncCloseConnection("U7OM_ClaimDetls20261215093000"))
     End Sub
 
     <Fact>
@@ -106,6 +106,7 @@ Public Class OM_ClaimDetlsTests
         Dim res() As String = NewOM().FnSetToDB(Req("NC", "1", "1002"), "false")
         Assert.Equal("-1", res(0))
         Assert.Contains("P010", MsgIds(res(1)))
+        Assert.Equal("2", Field(res(1), "ClaimID"))
         Assert.Equal("1002", Claim("AcctID", "2"))
     End Sub
 
@@ -143,6 +144,9 @@ Public Class OM_ClaimDetlsTests
         Assert.Contains("P001", MsgIds(res(1)))
         Assert.Equal("1002|U7", Claim("AcctID || '|' || LstModBy"))
         Assert.Contains("P019", MsgIds(NewOM().FnFetchFrmDB(Req("V", "9"), False)(1)))
+        Dim unknown() As String = NewOM().FnSetToDB(Req("MC", "9"), "false")
+        Assert.Equal("0", unknown(0))
+        Assert.DoesNotContain("P001", MsgIds(unknown(1)))
     End Sub
 
     <Fact>
@@ -154,6 +158,9 @@ Public Class OM_ClaimDetlsTests
         Assert.Equal("1001|Y", Claim("AcctID || '|' || SendToEdit"))
         Dim pending() As String = NewOM().FnFetchFrmDB(Req("U", hdu:=Scalar("SELECT UnAuthID FROM SYS_tUnAuth"), user:="U8"), False)
         Assert.Equal("1002", Field(pending(1), "AcctID"))
+        Dim own() As String = NewOM().FnSetToDB(Repost(pending(1), "A"), "false")
+        Assert.Equal("0", own(0))
+        Assert.Contains("P007", MsgIds(own(1)))
         Assert.Contains("P003", MsgIds(NewOM().FnSetToDB(Repost(pending(1), "A", "U8"), "false")(1)))
         Assert.Equal("1002|N|U8", Claim("AcctID || '|' || SendToEdit || '|' || LstApprvdBy"))
 
@@ -165,6 +172,7 @@ Public Class OM_ClaimDetlsTests
         Assert.Contains("P004", MsgIds(NewOM().FnSetToDB(Req("R", "2", user:="U8"), "false")(1)))
         Assert.Equal("Y", Claim("Reject", "2"))
         Assert.Equal("R", Scalar("SELECT Status FROM SYS_tUnAuth WHERE KeyVal = '01|69|2'"))
+        Assert.Equal("0", NewOM().FnSetToDB(Req("R", "1", user:="U8"), "false")(0))
     End Sub
 
     <Fact>

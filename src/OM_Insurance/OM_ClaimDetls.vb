@@ -376,6 +376,7 @@ Public Class OM_ClaimDetls
                             strCodev = FuncGenDocCodeChk(strunqid, ClaimID, "CLAIM")
                             If dsschema.Tables(0).Rows(0)("ClaimID") <> strCodev Then
                                 dsschema.Tables(0).Rows(0)("ClaimID") = strCodev
+                                dsobj.Tables(0).Rows(0)("ClaimID") = strCodev
                                 strscreenxml = objthedll.FnDSToXML(dsschema)
                                 strScrMVal = dsschema.Tables(0).Rows(0)("BrID") + "|" + dsschema.Tables(0).Rows(0)("PrdID") + "|" + dsschema.Tables(0).Rows(0)("ClaimID")
                                 Dim stmp As String
@@ -393,7 +394,7 @@ Public Class OM_ClaimDetls
                                 strAppOptions = "Y"
                                 strAppValue = "N"
                                 StrKey = objxmlmsg.FuncSetXMLString(colnEntVar, dsschema, StrErrMsg)
-                                StrLclRet = objdal.FnInsertVendorEnt(strunqid, strMnuID, strscreenxml, strDtTime, strUsrID, strAppOptions, strAppValue, 1, AllowOverride, strmode, strLang, strScrMVal)
+                                StrLclRet = objdal.FnInsertVendorEnt(strunqid, strMnuID, objthedll.FnDSToXML(dsschema), strDtTime, strUsrID, strAppOptions, strAppValue, 1, AllowOverride, strmode, strLang, strScrMVal)
 
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"))
@@ -539,11 +540,13 @@ Public Class OM_ClaimDetls
                         If strpar = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"))
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                     Else
                         If strVldStatus(0) = "0" Then
@@ -598,6 +601,7 @@ Public Class OM_ClaimDetls
                         End If
 
                     Else
+                        StrLclRet(0) = "0"
                         If StrApprv(0) = "2" Then
                             msgcode = "P014"
                             StrLclRet(0) = "-1"
@@ -616,6 +620,7 @@ Public Class OM_ClaimDetls
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, msgcode, "PROCESS", objthedll.FNReadResource(msgcode, strLang, "MSG"))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -694,12 +699,14 @@ Public Class OM_ClaimDetls
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
@@ -1015,6 +1022,9 @@ Public Class OM_ClaimDetls
             Return Str
         Catch ex As Exception
             Dim s As String = Err.Description
+            Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 #End Region
