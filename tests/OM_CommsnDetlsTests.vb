@@ -148,12 +148,14 @@ Public Class OM_CommsnDetlsTests
         NewOM().FnSetToDB(Req("NC"), False)
         NeedChecker()
         Dim modify() As String = NewOM().FnFetchFrmDB(Req("M", grd:=""))
-        Assert.Equal("-1", NewOM().FnSetToDB(Repost(modify(1), "MC", edit:=Function(g) g.Replace("UPer=""6""", "UPer=""7""")), False)(0))
+        Assert.Equal("-1", NewOM().FnSetToDB(Repost(modify(1), "MC", edit:=Function(g) g.Replace("UPer=""6""", "UPer=""7""").
+            Replace("UPer=""4"" grdrecstatus=""""", "UPer=""4"" grdrecstatus=""D""")), False)(0))
         Assert.Equal("N|Y|6", Entry("Approve || '|' || SendToEdit || '|' || (SELECT UPer FROM INS_tCommSlab WHERE SlNo = '2')"))
         Assert.Equal("P", Field(NewOM().FnFetchFrmDB(Req("M", grd:=""))(1), "evRecStatus"))
 
         Assert.Equal("-1", NewOM().FnSetToDB(Req("A", grd:="", user:="U8"), False)(0))
         Assert.Equal("Y|N|7", Entry("Approve || '|' || SendToEdit || '|' || (SELECT UPer FROM INS_tCommSlab WHERE SlNo = '2')"))
+        Assert.Equal("2", Scalar("SELECT group_concat(SlNo) FROM INS_tCommSlab"))
     End Sub
 
     <Fact>

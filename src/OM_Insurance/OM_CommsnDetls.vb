@@ -757,7 +757,7 @@ Public Class OM_CommsnDetls
                     Dim dsActDet As New DataSet
                     dsActDet = objTTDepr.FnXMLToDS(strurick)
                     For i = 0 To dsActDet.Tables(0).Rows.Count - 1
-                        dsActDet.Tables(0).Rows(i)("grdrecstatus") = "U"
+                        If dsActDet.Tables(0).Rows(i)("grdrecstatus") <> "D" Then dsActDet.Tables(0).Rows(i)("grdrecstatus") = "U"
                     Next
                     dsUna.Tables("TBLCONTROL").Rows(0)("GrdCommsn_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsActDet)
                     '---------------------------------------------------------------------------------------------------
@@ -870,6 +870,8 @@ Public Class OM_CommsnDetls
                         Else
                             strErrCode = "Err014"
                         End If
+                    Else
+                        strErrCode = "Err014"
                     End If
                 Else
                     ' "2" is reported with P014 but still counts as success and commits. "3", "4"
@@ -1003,10 +1005,12 @@ Public Class OM_CommsnDetls
             ' reply cannot undo the saved draft.
             If arr(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
+                strTxnFlg = "N"
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objTTDepr.FNReadResource("P005", strLang, "MSG"))
                 arr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
+                strTxnFlg = "N"
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P026", "Error", objTTDepr.FNReadResource("P026", strLang, "MSG"))
                 arr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
