@@ -135,11 +135,11 @@ Partial Public Class OM_INSPolcyPlan
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
+            strConStr = objBConfg.GetCnStr
             objDATxn.FuncCreateConnection(strUnqID, strConStr)
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
             ' HDU_PK_ID is used only by the "U" case, which looks up the unauthorized copy by it.
             strPKValue = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-            strConStr = objBConfg.GetCnStr
             strMenuID = objBSyGen.FnRtnEntColValue(HeaderCol, "evMnuId")
             strUserID = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             strLoginDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
@@ -269,6 +269,11 @@ Partial Public Class OM_INSPolcyPlan
                     Return ReturnStringTT
                 Case "U"
                     ReturnStringTT = objAuth.FnGETUnAuth(strUniqueID, strPKValue)
+                    If ReturnStringTT(0) = "0" Then
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", StrLang, "MSG"), "")
+                        ReturnStringTT(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Return ReturnStringTT
+                    End If
                     ds = objthedll.FnXMLToDS(ReturnStringTT(1), "")
                     ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0)("XmlStr"), "")
                     ObjDATxn.FnReturnRecStatusEnt(strUniqueID, StrLang, strMenuID, strPrdt, HeaderCol, strOPRTN, strBranchID, "N", "N")
@@ -329,6 +334,7 @@ Partial Public Class OM_INSPolcyPlan
             Throw
         Finally
             ObjDB.FuncCloseConnection(strUniqueID)
+            ObjDB.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -363,17 +369,21 @@ Partial Public Class OM_INSPolcyPlan
 
             ' ''Code for Application Specific
             strPrdt = ds.Tables(0).Rows(0)(0)
+            strConStr = objBConfg.GetCnStr
             ObjDATxn2.FuncCreateConnection(strUniqueID, strConStr)
             ' Unauthorized copies are removed first, and the main record is deleted only when that
-            ' step returns "-1". Both run in one ReadCommitted transaction, so an exception rolls
-            ' back both. The transaction is committed even when nothing was deleted.
+            ' step returns "-1". Both run in one ReadCommitted transaction, which is committed only
+            ' when the record was deleted; otherwise, or on an exception, both are rolled back.
             ObjDATxn2.FuncBeginTransaction(strUniqueID, DAComCon.UdtTransactionLevel.ReadCommitted)
             objDAL.ScrXmlSchema = ScrXmlSchema
             StrResult = objAuth.FnDelUnAuthRecs(strUniqueID, strMenuID, strPrdt, strBranchID)
             If StrResult(0) = "-1" Then
-                objDAL.FnDelete(strUniqueID, strPrdt)
-                StrResult(0) = "-1"
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
+                StrResult = objDAL.FnDelete(strUniqueID, strPrdt)
+                If StrResult(0) = "-1" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
+                Else
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", StrLang, "MSG"), "")
+                End If
                 StrResult(1) = objXMLMsg.FuncSetXMLString(parColCollOut, ds, StrErrMsg)
             Else
                 StrResult(0) = "0"
@@ -381,7 +391,11 @@ Partial Public Class OM_INSPolcyPlan
                 StrResult(1) = objXMLMsg.FuncSetXMLString(parColCollOut, ds, StrErrMsg)
             End If
 
-            ObjDATxn2.FuncCommitTransaction(strUniqueID)
+            If StrResult(0) = "-1" Then
+                ObjDATxn2.FuncCommitTransaction(strUniqueID)
+            Else
+                ObjDATxn2.FuncRollbackTransaction(strUniqueID)
+            End If
             Return StrResult
         Catch ex As Exception
             ObjDATxn2.FuncRollbackTransaction(strUniqueID)
@@ -431,7 +445,7 @@ Partial Public Class OM_INSPolcyPlan
             ObjBL.ScrXmlSchema = _ScrXmlSchema
             ' This second connection is keyed by strUnqID, the key passed to FnGenID below. FnSetID
             ' takes the sequence value under UniqueId, inside this save's transaction.
-            objDATxn.FuncCreateConnection(strUnqID, strConn)
+            objDATxn.FuncCreateConnection(strUnqID, ConStr)
             Select Case Operation
                 Case "NC", "GC"
 
@@ -483,8 +497,13 @@ Partial Public Class OM_INSPolcyPlan
                                     Return ReturnString
                                 Else
                                     FnInsert()
-                                    ReturnString(0) = "-1"
-                                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                                    If ErrorFlag = 0 Then
+                                        ReturnString(0) = "-1"
+                                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                                    Else
+                                        ReturnString(0) = "0"
+                                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", StrLang, "MSG"), "")
+                                    End If
                                 End If
                             End If
                         End If
@@ -533,9 +552,10 @@ Partial Public Class OM_INSPolcyPlan
             End Select
 
 
-            ' Only FnInsert sets ErrorFlag to 1, and only when the data layer insert returns "0";
-            ' every other path commits. For "R" and "A", slot 0 keeps the "-1" set before the
-            ' Select, so their outcome shows only in the message text.
+            ' Only FnInsert sets ErrorFlag to 1, when the data layer insert returns "0" or an
+            ' unauthorized copy cannot be inserted; every other path commits. For "R" and "A",
+            ' slot 0 keeps the "-1" set before the Select, so their outcome shows only in the
+            ' message text.
             If ErrorFlag = 0 Then
                 ObjDB.FuncCommitTransaction(UniqueId)
             Else
@@ -546,11 +566,13 @@ Partial Public Class OM_INSPolcyPlan
             Return ReturnString
 
         Catch ex As Exception
-            ' Unlike the other public methods, this one does not rethrow the exception. After the
-            ' rollback the function ends with no Return, so the caller receives Nothing.
+            ' The transaction is rolled back and the exception rethrown, as in the other public
+            ' methods.
             ObjDB.FuncRollbackTransaction(UniqueId)
+            Throw
         Finally
             ObjDB.FuncCloseConnection(UniqueId)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
     'FUNCTION FOR INITPAGE FROM BSY
@@ -608,8 +630,9 @@ Partial Public Class OM_INSPolcyPlan
             ' the tag is then appended again after it.
             StrXML = Replace(StrXML, "</ERRMSG>", "")
             If StrBtnType <> "" Then
-                StrXML &= "<MSGBOXSET>" & "<BTNTYPE>" & StrBtnType & "</BTNTYPE>" & "<DEFFOCUS>" & StrDefFocus & "</DEFFOCUS>" & "<DEFEVENT>" & StrDefEvent & "</DEFEVENT>" & "</MSGBOXSET>" & "</ERRMSG>"
+                StrXML &= "<MSGBOXSET>" & "<BTNTYPE>" & StrBtnType & "</BTNTYPE>" & "<DEFFOCUS>" & StrDefFocus & "</DEFFOCUS>" & "<DEFEVENT>" & StrDefEvent & "</DEFEVENT>" & "</MSGBOXSET>"
             End If
+            StrXML &= "</ERRMSG>"
         Catch ex As Exception
             Throw
         End Try
@@ -815,6 +838,7 @@ Partial Public Class OM_INSPolcyPlan
                 ReturnStr = objDAL.FnGetHeadDetails(strUniqueID, StrPrimaryKey, StrErrMsg, StrLang)
                 If ReturnStr(0) = "-1" Then
                     xds = objthedll.FnXMLToDS(ReturnStr(1), "")
+                    ds.Merge(xds)
                     ReturnStr(0) = "-1"
                     ReturnStr(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                 Else
@@ -865,40 +889,42 @@ Partial Public Class OM_INSPolcyPlan
                 StrStatus = "N"
             End If
             StrScrValue = objDAL.FnInsert(UniqueId, Str_Xml_Msg, StrScrId, StrStatus, StrCtdBy, StrCtdDt)
-            ' A "0" from the data layer sets ErrorFlag, which makes FnSetToDB roll back. The
-            ' unauthorized copies are written only after the insert succeeds.
+            ' A "0" from the data layer, or an unauthorized copy that cannot be inserted, sets
+            ' ErrorFlag, which makes FnSetToDB roll back. The unauthorized copies are written only
+            ' after the insert succeeds.
             If StrScrValue(0) = "0" Then
                 ErrorFlag = 1
             Else
 
-                ' The first unauthorized copy is keyed by screen ID. When a parent menu is set, a
-                ' second copy is keyed by menu ID.
-                objAuth.FnInsertUnAuth(UniqueId, StrScrId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
+                ' The first unauthorized copy is keyed by screen ID. When a parent menu is set, the
+                ' parent menu gets a copy of ParentXML unless it has one, and then a copy is keyed
+                ' by menu ID.
+                StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrScrId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
 
 
                 If Not _ParentMnuId = "" Then
-                    StrScrValDaly = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId)
+                    StrScrValDaly = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId)
                     If StrScrValDaly(0) = "0" Then
-                        StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
+                        StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, _ParentXML)
                         If StrScrValDaly(0) = "-1" Then
                             StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
 
                             If Not StrScrValDaly(0) = "-1" Then
-                                strInsVal = "0"
+                                ErrorFlag = 1
                             End If
 
                         Else
-                            strInsVal = "0"
+                            ErrorFlag = 1
                         End If
                     Else
                         StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
                         If Not StrScrValDaly(0) = "-1" Then
-                            strInsVal = "0"
+                            ErrorFlag = 1
                         End If
                     End If
                 Else
                     If Not StrScrValDaly(0) = "-1" Then
-                        strInsVal = "0"
+                        ErrorFlag = 1
                     End If
                 End If
 
@@ -989,15 +1015,15 @@ Partial Public Class OM_INSPolcyPlan
 
             ' With code "1" the approved data comes back wrapped: the outer XML holds the record
             ' XML in its first column, which is parsed again. The record is then written to the
-            ' main table with flag "N" and the copy is deleted.
+            ' main table with flag "N", and the copy is deleted only when that write succeeds.
             If strall(0) = "1" Then
                 ds = objthedll.FnXMLToDS(strall(1), "")
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0)(0), "")
 
                 strall = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, strHisTag, StrCtdBy, StrCtdDt, Operation, "N")
 
-                objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strCode, StrBrId)
                 If strall(0) = "-1" Then
+                    objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strCode, StrBrId)
                     StrMsgId = "P003"
                 Else
                     StrMsgId = "E014"

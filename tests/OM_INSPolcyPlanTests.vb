@@ -125,11 +125,47 @@ Public Class OM_INSPolcyPlanTests
         Assert.Contains("P002", MsgIds(res(1)))
         Assert.Null(Plan("PolicyID"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSPLN'"))
+
+        Dim missing() As String = NewOM().FnDeleteFrmDB(Req("D", "99"), False)
+        Assert.Equal("0", missing(0))
+        Assert.Equal({"P019"}, MsgIds(missing(1)))
+    End Sub
+
+    <Fact>
+    Public Sub Approval_KeepsAChangeWhosePlanIsGone_AndAnUnknownChangeIsNotFound()
+        Sql("INSERT INTO SAM_tBrMst VALUES ('02', 'Second Branch')")
+        NewOM().FnSetToDB(Req("NC", "1"), False)
+        Menu("Y")
+        NewOM().FnSetToDB(Req("MC", "1", "3500"), False)
+        NewOM().FnDeleteFrmDB(Req("D", "1").Replace("<evBrId>01</evBrId>", "<evBrId>02</evBrId>"), False)
+        Dim approve() As String = NewOM().FnSetToDB(Req("A", "1", user:="U8"), False)
+        Assert.Contains("E014", MsgIds(approve(1)))
+        Assert.Equal("3500", Field(Scalar("SELECT XmlStr FROM SYS_tUnAuth WHERE MnuId = 'INSPLN' AND KeyVal = '1'"), "PremAmount"))
+
+        Dim unknown() As String = NewOM().FnFetchFrmDB(Req("U", "1", user:="U8", hdu:="999"), False)
+        Assert.Equal("0", unknown(0))
+        Assert.Equal({"P019"}, MsgIds(unknown(1)))
+    End Sub
+
+    <Fact>
+    Public Sub SaveNew_WritesTheParentMenusCopy_AndIsRefusedWhenItsCopyCannotBeWritten()
+        Dim om As OM_INSPolcyPlan = NewOM()
+        om.ParentMnuId = "INSGRP" : om.ParentXML = "<DETAIL/>"
+        Assert.Equal("-1", om.FnSetToDB(Req("NC", "1"), False)(0))
+        Assert.Equal("<DETAIL/>|1", Scalar("SELECT XmlStr || '|' || (SELECT COUNT(*) FROM SYS_tUnAuth WHERE MnuId = 'INSPLN') FROM SYS_tUnAuth WHERE MnuId = 'INSGRP'"))
+
+        Sql("INSERT INTO SYS_tUnAuth (MnuId, KeyVal, BrId, XmlStr) VALUES ('OM_INSPolcyPlan', '5', '01', '<DETAIL/>')")
+        Dim refused() As String = NewOM().FnSetToDB(Req("NC", "5", glHead:="GL200"), False)
+        Assert.Equal("0", refused(0))
+        Assert.Equal({"E001"}, MsgIds(refused(1)))
+        Assert.Null(Plan("PolicyID", "5"))
     End Sub
 
     <Fact>
     Public Sub GLHeadEvent_LooksUpTheScreensGLHead()
-        Assert.Equal("-1", NewOM().FnCallFrmUIEvent(Req(""), "TXTGLHeadId", "TextChanged")(0))
+        Dim found() As String = NewOM().FnCallFrmUIEvent(Req(""), "TXTGLHeadId", "TextChanged")
+        Assert.Equal("-1", found(0))
+        Assert.Equal("Premium income", Field(found(1), "GLHeadName"))
         Dim unknown() As String = NewOM().FnCallFrmUIEvent(Req("", glHead:="GL999"), "TXTGLHeadId", "TextChanged")
         Assert.Equal("0", unknown(0))
         Assert.Contains("V025", MsgIds(unknown(1)))
@@ -146,6 +182,9 @@ Public Class OM_INSPolcyPlanTests
     Public Sub AppenMsgSet_PutsTheMessageBoxInsideTheMessages()
         Dim res As String = NewOM().FnFetchFrmDB(Req("V", "99"), False)(1)
         Dim msgs As String = res.Substring(res.IndexOf("<ERRMSG>"), res.LastIndexOf("</ERRMSG>") + 9 - res.IndexOf("<ERRMSG>"))
+        Dim noBox As String = msgs
+        NewOM().FnAppenMsgSet(noBox, "", "", "")
+        Assert.Equal("P019", XElement.Parse(noBox).Element("MSG").Element("MSGID").Value)
         NewOM().FnAppenMsgSet(msgs, "YESNO", "btnOK", "OnConfirm")
         Dim el As XElement = XElement.Parse(msgs)
         Assert.Equal("P019", el.Element("MSG").Element("MSGID").Value)
