@@ -314,6 +314,11 @@ Partial Public Class OM_INSArrearsDetls
                 Case "U"
 
                     AuthRet = objAuth.FnGETUnAuth(strUniqueKey, strPKID)
+                    If AuthRet(0) = "0" Then
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", StrLang, "MSG"), "")
+                        AuthRet(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
+                        Return AuthRet
+                    End If
 
                     ds = objthedll.FnXMLToDS(AuthRet(1), "")
                     ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")
@@ -980,12 +985,22 @@ Partial Public Class OM_INSArrearsDetls
 
                 If _ParentMnuId <> "" Then
 
-                    strRetArr = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId)
+                    strRetArr = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, strAcctDetFinal, StrBrId)
                     If strRetArr(0) = "0" Then
 
-                        strRetArr = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, xmlString)
+                        strRetArr = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, _ParentXML)
 
-                        If strRetArr(0) <> "-1" Then
+                        If strRetArr(0) = "-1" Then
+
+                            strRetArr = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, xmlString)
+
+                            If strRetArr(0) <> "-1" Then
+
+                                status = "0"
+
+                            End If
+
+                        Else
 
                             status = "0"
 

@@ -214,6 +214,10 @@ Partial Public Class OM_INSPremColnDetls
                     Return Ret
                 Case "U"
                     Ret = objAuth.FnGETUnAuth(StrScrDID, StrScrHID)
+                    If Ret(0) = "0" Then
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", StrLang, "MSG"), "")
+                        Ret(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg) : Return Ret
+                    End If
                     ds = objthedll.FnXMLToDS(Ret(1), "")
                     ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")
                     objclsBSy.FnReturnRecStatusEnt(StrScrDID, StrLang, StrMnuId, StrAcct, HeaderCol, strOPRTN, StrBrId, "N", "N")
@@ -790,10 +794,15 @@ Partial Public Class OM_INSPremColnDetls
             Else
                 Call objAuth.FnInsertUnAuth(UniqueId, StrScrId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
                 If _ParentMnuId <> "" Then
-                    StrUnauth = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
+                    StrUnauth = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, StrAcctMtch, StrBrId)
                     If StrUnauth(0) = "0" Then
-                        StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
-                        If StrUnauth(0) <> "-1" Then
+                        StrUnauth = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, _ParentXML)
+                        If StrUnauth(0) = "-1" Then
+                            StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
+                            If StrUnauth(0) <> "-1" Then
+                                StrRecStatus = "0"
+                            End If
+                        Else
                             StrRecStatus = "0"
                         End If
                     Else

@@ -178,6 +178,7 @@ Public Class OM_AgentEntityTests
         Assert.Equal({"P003"}, MsgIds(approve(1)))
         Assert.Equal("Y|U8", Scalar("SELECT Approve || '|' || LstApprvdBy FROM INS_tAgentEnt WHERE AgentID = '1'"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE KeyVal = '01|1'"))
+        Assert.Equal({"P019"}, MsgIds(NewOM().FnFetchFrmDB(Req("U", "1", hdu:="999", user:="U8"), False)(1)))
 
         Dim reject() As String = NewOM().FnSetToDB(Req("R", "2", "C200", "Silva", user:="U8"), "false")
         Assert.Equal({"P004"}, MsgIds(reject(1)))

@@ -131,6 +131,7 @@ Public Class OM_ClaimDetlsTests
         Assert.Equal("-1", NewOM().FnSetToDB(Repost(opened(1), "GC"), "false")(0))
         Assert.Equal("1002", Claim("AcctID"))
         Assert.Null(Scalar("SELECT DraftID FROM SYS_tDraft"))
+        Assert.Equal({"P019"}, MsgIds(NewOM().FnFetchFrmDB(Req("G", hdu:=draftId), False)(1)))
     End Sub
 
     <Fact>
@@ -163,6 +164,7 @@ Public Class OM_ClaimDetlsTests
         Assert.Contains("P007", MsgIds(own(1)))
         Assert.Contains("P003", MsgIds(NewOM().FnSetToDB(Repost(pending(1), "A", "U8"), "false")(1)))
         Assert.Equal("1002|N|U8", Claim("AcctID || '|' || SendToEdit || '|' || LstApprvdBy"))
+        Assert.Equal({"P019"}, MsgIds(NewOM().FnFetchFrmDB(Req("U", hdu:="999", user:="U8"), False)(1)))
 
         Dim hist() As String = NewOM().FnFetchFrmDB(Req("H", "1", "", Scalar("SELECT HistID FROM INS_tClaimDetails_H")), False)
         Assert.Equal("-1", hist(0))

@@ -107,6 +107,7 @@ Public Class OM_INSArrearsDetlsTests
         Dim approve As String = pending(1).Replace(">U</evOprtnTag>", ">A</evOprtnTag>")
         Assert.Contains("P007", MsgIds(NewOM().FnSetToDB(approve.Replace(">U8<", ">U7<"), False)(1)))
         Assert.Contains("P003", MsgIds(NewOM().FnSetToDB(approve, False)(1)))
+        Assert.Contains("P019", MsgIds(NewOM().FnFetchFrmDB(Req("U", user:="U8", hdu:=hdu), False)(1)))
         Assert.Equal("1800|N|U7|U8", Entry("OverDueAmt || '|' || SendToEdit || '|' || LstModBy || '|' || LstApprvdBy"))
 
         NewOM().FnSetToDB(Req("MC", amt:="2100"), False)
@@ -145,7 +146,10 @@ Public Class OM_INSArrearsDetlsTests
 
     <Fact>
     Public Sub SaveNew_OfAReferenceThatHasAnEntry_OrOfAnUnknownAccount_IsRefused()
-        NewOM().FnSetToDB(Req("NC"), False)
+        Dim om As OM_INSArrearsDetls = NewOM()
+        om.ParentMnuId = "INSGRP" : om.ParentXML = "<DETAIL/>"
+        om.FnSetToDB(Req("NC"), False)
+        Assert.Equal("<DETAIL/>|1", Scalar("SELECT XmlStr || '|' || (SELECT COUNT(*) FROM SYS_tUnAuth WHERE MnuId = 'INSARR') FROM SYS_tUnAuth WHERE MnuId = 'INSGRP'"))
         Dim res() As String = NewOM().FnSetToDB(Req("NC", amt:="9999"), False)
         Assert.Equal("0", res(0))
         Assert.Equal({"V110"}, MsgIds(res(1)))

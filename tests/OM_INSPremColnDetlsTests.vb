@@ -60,10 +60,13 @@ Public Class OM_INSPremColnDetlsTests
 
     <Fact>
     Public Sub SaveNew_WithoutChecker_StoresTheCollectionWithHistory()
-        Dim res() As String = NewOM().FnSetToDB(Req("NC"), False)
+        Dim om As OM_INSPremColnDetls = NewOM()
+        om.ParentMnuId = "INSGRP" : om.ParentXML = "<DETAIL/>"
+        Dim res() As String = om.FnSetToDB(Req("NC"), False)
         Assert.Equal("-1", res(0))
         Assert.Contains("P006", MsgIds(res(1)))
         Assert.Equal("2500|N|U7", Coll("CollAmt || '|' || SendToEdit || '|' || CrtdBy"))
+        Assert.Equal("<DETAIL/>|1", Scalar("SELECT XmlStr || '|' || (SELECT COUNT(*) FROM SYS_tUnAuth WHERE MnuId = 'INSPRM') FROM SYS_tUnAuth WHERE MnuId = 'INSGRP'"))
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM INS_tPremCollDet_H"))
     End Sub
 
@@ -105,6 +108,7 @@ Public Class OM_INSPremColnDetlsTests
         Assert.Contains("P003", MsgIds(approve(1)))
         Assert.Equal("3500|N|U8", Coll("CollAmt || '|' || SendToEdit || '|' || LstApprvdBy"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSPRM'"))
+        Assert.Contains("P019", MsgIds(NewOM().FnFetchFrmDB(Req("U", "", user:="U8", hdu:=hdu), False)(1)))
 
         NewOM().FnSetToDB(Req("MC", "4000"), False)
         Dim reject() As String = NewOM().FnSetToDB(Req("R", "4000", user:="U8"), False)

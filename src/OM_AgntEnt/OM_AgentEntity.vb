@@ -664,6 +664,11 @@ Namespace OM_AgntEnt
                     ' The pending row is looked up by HDU_PK_ID, not by the BrId|AgentID key, and
                     ' its first cell holds the stored screen XML.
                     StrLclRet = objuna.FnGETUnAuth(struniqueid, strPKID)
+                    If StrLclRet(0) = "0" Then
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P019", "PROCESS", objTDll.FNReadResource("P019", strlang, "MSG"), "")
+                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                        Return StrLclRet
+                    End If
                     dss = objTDll.FnXMLToDS(StrLclRet(1), "")
                     dsnew = objTDll.FnXMLToDS(dss.Tables(0).Rows(0)(0), "")
                     ObjWELNONO.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strOprBrId, "N", "N")

@@ -188,6 +188,11 @@ Public Class OM_ClaimDetls
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     Dim strh As String()
                     strh = objuna.FnGETUnAuth(strunqid, strPKID)
+                    If strh(0) = "0" Then
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"))
+                        Str(0) = "0" : Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return Str
+                    End If
                     dsobj = objthedll.FnXMLToDS(strh(1))
                     Dim dsTemp = New DataSet()
                     dsTemp = objthedll.FnXMLToDS(dsobj.Tables(0).Rows(0)(0))
@@ -316,6 +321,11 @@ Public Class OM_ClaimDetls
                     Dim myPh() As String
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     myPh = objdraft.FnGetDraft(strunqid, strPKID)
+                    If myPh(0) = "0" Then
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"))
+                        Str(0) = "0" : Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return Str
+                    End If
                     dshistt = objthedll.FnXMLToDS(myPh(1))
                     dsperd = objthedll.FnXMLToDS(dshistt.Tables(0).Rows(0)(0))
                     dsperd.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
