@@ -1108,7 +1108,7 @@ Partial Public Class OM_INSArrearsDetls
 
         End If
 
-        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
 
     End Function
 
@@ -1131,8 +1131,8 @@ Partial Public Class OM_INSArrearsDetls
                 ds = objthedll.FnXMLToDS(AppArray(1), "")
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
                 AppArray = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "N")
-                objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, xmlString, StrBrId)
                 If AppArray(0) = "-1" Then
+                    objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, xmlString, StrBrId)
                     StrMsgId = "P003"
                 Else
                     StrMsgId = "E014"
@@ -1148,7 +1148,7 @@ Partial Public Class OM_INSArrearsDetls
                 StrMsgId = "P007"
             End If
 
-            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
 
         Catch e As Exception
             Throw

@@ -982,8 +982,7 @@ Partial Public Class OM_INSPolcyPlan
         strHisTag = FnIsHistory(UniqueId, StrScrId, StrMnuId)
 
         ' The unauthorized copy is rejected, the main record is updated with flag "R", and the
-        ' copy is deleted whatever the update returned. Messages are read in "en-US", not in
-        ' StrLang.
+        ' copy is deleted whatever the update returned. Messages are read in StrLang.
         strall = objAuth.FnReject(UniqueId, StrMnuId, strCode, StrBrId)
 
         ''Call DAL for the Reject function.
@@ -996,7 +995,7 @@ Partial Public Class OM_INSPolcyPlan
         Else
             StrMsgId = "E001"
         End If
-        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
 
     End Function
 
@@ -1043,7 +1042,7 @@ Partial Public Class OM_INSPolcyPlan
                     StrMsgId = "P007"
                 End If
             End If
-            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
+            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang, "MSG"), "")
         Catch ex As Exception
             Throw
         End Try

@@ -880,8 +880,8 @@ Partial Public Class OM_INSPremColnDetls
                 ds = objthedll.FnXMLToDS(StrResult(1), "")
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
                 StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, StrHistroy, StrCtdBy, StrCtdDt, Operation, "N")
-                objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
                 If StrResult(0) = "-1" Then
+                    objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
                     StrMsgId = "P003"
                 Else
                     StrMsgId = "E014"

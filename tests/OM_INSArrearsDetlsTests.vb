@@ -115,6 +115,11 @@ Public Class OM_INSArrearsDetlsTests
         Assert.Contains("P004", MsgIds(reject(1)))
         Assert.Equal("1800|R", Entry("OverDueAmt || '|' || SendToEdit"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSARR'"))
+
+        NewOM().FnSetToDB(Req("MC", amt:="2100"), False)
+        Sql("DELETE FROM INS_tArrearDetails")
+        Assert.Contains("E014", MsgIds(NewOM().FnSetToDB(Req("A", user:="U8"), False)(1)))
+        Assert.NotNull(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSARR'"))
     End Sub
 
     <Fact>

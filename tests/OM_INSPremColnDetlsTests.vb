@@ -115,6 +115,11 @@ Public Class OM_INSPremColnDetlsTests
         Assert.Contains("P004", MsgIds(reject(1)))
         Assert.Equal("3500|R", Coll("CollAmt || '|' || SendToEdit"))
         Assert.Null(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSPRM'"))
+
+        NewOM().FnSetToDB(Req("MC", "4500"), False)
+        Sql("DELETE FROM INS_tPremCollDet")
+        Assert.Contains("E014", MsgIds(NewOM().FnSetToDB(Req("A", "4500", user:="U8"), False)(1)))
+        Assert.NotNull(Scalar("SELECT 1 FROM SYS_tUnAuth WHERE MnuId = 'INSPRM'"))
     End Sub
 
     <Fact>

@@ -480,8 +480,7 @@ Namespace OM_AgntEnt
 
                     End If
 
-                    ' The approval message text is always read in en-US, not in strlang.
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, strlang, "MSG"), "")
 
                     If StrLclRet(0) = "-1" Then     'Checking the Success in Authorizing Operation
                         objtxn.FuncCommitTransaction(struniqueid)

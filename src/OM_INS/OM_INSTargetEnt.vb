@@ -426,9 +426,10 @@ Public Class OM_INSTargetEnt
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 				If FuncRetArr(0) = "-1" Then
-					' FnDelete's status is the outcome; P002 is reported when it deleted the target.
+					' FnDelete's status is the outcome: P002 when it deleted the target, else P019.
 					FuncRetArr = objdal.FnDelete(strUnqID, StrTargetID, CStr(dsOM.Tables("INS_tTargetEnt").Rows(0)("BrID")))
-					If FuncRetArr(0) = "-1" Then strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P002", "Process", objTDll.FNReadResource("P002", strlang, "MSG"), "")
+					strMsgId = If(FuncRetArr(0) = "-1", "P002", "P019")
+					strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgId, "Process", objTDll.FNReadResource(strMsgId, strlang, "MSG"), "")
 					FuncRetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strerrmsg)
 				Else
 					FuncRetArr(0) = "0"
