@@ -865,7 +865,6 @@ Partial Public Class OM_INSPolcyPlan
     Public Function FnInsert() As String
         Dim StrRetVals(3) As String
         Dim StrScrValue(2) As String
-        Dim strInsVal As String
         Dim StrStatus As String
         Dim strPrimaryKey As String
         Dim StrScrValDaly(2) As String
