@@ -186,14 +186,14 @@ Public Class OM_ClaimDetls
                     End If
                 Case "U"
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-                    Dim strh As String()
-                    strh = objuna.FnGETUnAuth(strunqid, strPKID)
-                    If strh(0) = "0" Then
+                    Dim StrUnAuthRet As String()
+                    StrUnAuthRet = objuna.FnGETUnAuth(strunqid, strPKID)
+                    If StrUnAuthRet(0) = "0" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"))
                         Str(0) = "0" : Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return Str
                     End If
-                    dsobj = objthedll.FnXMLToDS(strh(1))
+                    dsobj = objthedll.FnXMLToDS(StrUnAuthRet(1))
                     Dim dsTemp = New DataSet()
                     dsTemp = objthedll.FnXMLToDS(dsobj.Tables(0).Rows(0)(0))
                     strScrMVal = dsTemp.Tables(0).Rows(0)("BrID") + "|" + dsTemp.Tables(0).Rows(0)("PrdID") + "|" + dsTemp.Tables(0).Rows(0)("ClaimID")
@@ -317,19 +317,19 @@ Public Class OM_ClaimDetls
                         End If
                     End If
                 Case "G"
-                    Dim dshistt, dsperd As New DataSet
-                    Dim myPh() As String
+                    Dim dsDraftRec, dsDraftScr As New DataSet
+                    Dim StrDraftRet() As String
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-                    myPh = objdraft.FnGetDraft(strunqid, strPKID)
-                    If myPh(0) = "0" Then
+                    StrDraftRet = objdraft.FnGetDraft(strunqid, strPKID)
+                    If StrDraftRet(0) = "0" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"))
                         Str(0) = "0" : Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return Str
                     End If
-                    dshistt = objthedll.FnXMLToDS(myPh(1))
-                    dsperd = objthedll.FnXMLToDS(dshistt.Tables(0).Rows(0)(0))
-                    dsperd.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
-                    Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsperd, StrErrMsg)
+                    dsDraftRec = objthedll.FnXMLToDS(StrDraftRet(1))
+                    dsDraftScr = objthedll.FnXMLToDS(dsDraftRec.Tables(0).Rows(0)(0))
+                    dsDraftScr.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
+                    Str(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftScr, StrErrMsg)
                     Str(0) = -1
 
             End Select
@@ -344,7 +344,7 @@ Public Class OM_ClaimDetls
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As String) As String()
         Try
             Dim dsStudent, dsnew As New DataSet
-            Dim strKyFldVal, strpar, strSeq, StrRespnceKyVal, StrKey, strinsertchanges As String
+            Dim strKyFldVal, strpar, strSeq, StrRespnceKyVal, strRecXML, strinsertchanges As String
             Dim strInsOutPut, stractcode As String
             strpar = "-1"
             StrRet(0) = "-1"
@@ -377,11 +377,9 @@ Public Class OM_ClaimDetls
                         dsv.Tables.Remove("TBLOMTASK")
                         dsv.Tables.Remove("TBLCONTROLDEF")
 
-                        Dim strTPDs As String
-                        strTPDs = objthedll.FnDSToXML(dsv)
-                        StrLclRet = objbr.FnBrValidation(strMnuID, strTPDs, strmode, strunqid, strLang)
+                        StrLclRet = objbr.FnBrValidation(strMnuID, objthedll.FnDSToXML(dsv), strmode, strunqid, strLang)
 
-                        If CDbl(StrLclRet(0)) = -1 Then
+                        If StrLclRet(0) = "-1" Then
                             Dim strCodev As String
                             strCodev = FuncGenDocCodeChk(strunqid, ClaimID, "CLAIM")
                             If dsschema.Tables(0).Rows(0)("ClaimID") <> strCodev Then
@@ -403,7 +401,7 @@ Public Class OM_ClaimDetls
                                 FnAssignToDS(dsschema, "LSTAPPRVDDT", strDtTime)
                                 strAppOptions = "Y"
                                 strAppValue = "N"
-                                StrKey = objxmlmsg.FuncSetXMLString(colnEntVar, dsschema, StrErrMsg)
+                                strRecXML = objxmlmsg.FuncSetXMLString(colnEntVar, dsschema, StrErrMsg)
                                 StrLclRet = objdal.FnInsertVendorEnt(strunqid, strMnuID, objthedll.FnDSToXML(dsschema), strDtTime, strUsrID, strAppOptions, strAppValue, 1, AllowOverride, strmode, strLang, strScrMVal)
 
                                 If StrLclRet(0) = "-1" Then
@@ -417,7 +415,7 @@ Public Class OM_ClaimDetls
                                 TxnFlag = True
                                 objdal.ScrXmlSchema = _ScrXmlSchema
 
-                                StrKey = objxmlmsg.FuncSetXMLString(colnEntVar, dsschema, StrErrMsg)
+                                strRecXML = objxmlmsg.FuncSetXMLString(colnEntVar, dsschema, StrErrMsg)
                                 StrLclRet = objdal.FnInsertVendorEnt(strunqid, strMnuID, strscreenxml, strDtTime, strUsrID, strAppOptions, strAppValue, 0, AllowOverride, strmode, strLang, strScrMVal)
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
@@ -596,9 +594,9 @@ Public Class OM_ClaimDetls
 
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema
-                        StrKey = objthedll.FnDSToXML(ds)
+                        strRecXML = objthedll.FnDSToXML(ds)
 
-                        StrLclRet = objdal.FnUpdClaimDetlsEnt(strMnuID, strunqid, StrKey, strDtTime, strUsrID, AllowOverride, strchanges, rollflag, strmode, strLang, strScrMVal)
+                        StrLclRet = objdal.FnUpdClaimDetlsEnt(strMnuID, strunqid, strRecXML, strDtTime, strUsrID, AllowOverride, strchanges, rollflag, strmode, strLang, strScrMVal)
 
                         If StrLclRet(0) = "-1" Then
                             StrLclRet = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
@@ -685,13 +683,13 @@ Public Class OM_ClaimDetls
                     End If
                 Case "R"
                     Dim myPh() As String
-                    Dim tstata As String = "R"
+                    Dim strchanges As String = "R"
                     Dim rollflag As Integer = 0
                     objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.dtlReadCommitted)
                     TxnFlag = True
                     StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, stropbrid)
                     If StrLclRet(0) = "-1" Then
-                        StrLclRet = objdal.FnUpdClaimDetlsEnt(strMnuID, strunqid, strscreenxml, strDtTime, strUsrID, AllowOverride, tstata, rollflag, strmode, strLang, strScrMVal)
+                        StrLclRet = objdal.FnUpdClaimDetlsEnt(strMnuID, strunqid, strscreenxml, strDtTime, strUsrID, AllowOverride, strchanges, rollflag, strmode, strLang, strScrMVal)
                     End If
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
@@ -735,7 +733,7 @@ Public Class OM_ClaimDetls
 
             FnAssgnEvToStr(strXML, colnEntVar, dsobj)
             objxmlmsg.FuncGetXMLString(strXML, colnEntVar, dsom, StrErrMsg, _ScrXmlSchema)
-            Dim strlLc() As String
+            Dim labels() As String
 
             Dim strmain As String
             Dim stuKey, strAudit As String
@@ -1006,12 +1004,12 @@ Public Class OM_ClaimDetls
                         StrErrMsg = StrLclRet(1)
                         Str(0) = "0"
                     Else
-                        Dim strlLc() As String
-                        strlLc = objdal.FnSelLabelValues(strunqid, stracctbrid, strProdId, strAccId)
-                        If strlLc(0) = "-1" Then
+                        Dim labels() As String
+                        labels = objdal.FnSelLabelValues(strunqid, stracctbrid, strProdId, strAccId)
+                        If labels(0) = "-1" Then
                             'Pick the data from the table and assign to label
                             Dim dslabelflds As New DataSet
-                            dslabelflds = objthedll.FnXMLToDS(strlLc(1))
+                            dslabelflds = objthedll.FnXMLToDS(labels(1))
                             dsobj.Tables("TBLCONTROL").Rows(0)("PolicyNo") = dslabelflds.Tables("INS_tInstEnt").Rows(0)("PolicyNo")
                             dsobj.Tables("TBLCONTROL").Rows(0)("PolicyDescr") = dslabelflds.Tables("INS_tInstEnt").Rows(0)("PolicyDescr")
                             dsobj.Tables("TBLCONTROL").Rows(0)("SumAssured") = dslabelflds.Tables("INS_tInstEnt").Rows(0)("SumAssured")
