@@ -753,9 +753,9 @@ Public Class OM_CommsnDetls
                 Arr2 = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If Arr2(0) = "-1" Then
                     '---------------------------------------------------------------------------------------------------
-                    Dim strurick As String = dsUna.Tables("TBLCONTROL").Rows(0)("GrdCommsn_GrdXml")
+                    Dim strGrdXml As String = dsUna.Tables("TBLCONTROL").Rows(0)("GrdCommsn_GrdXml")
                     Dim dsActDet As New DataSet
-                    dsActDet = objTTDepr.FnXMLToDS(strurick)
+                    dsActDet = objTTDepr.FnXMLToDS(strGrdXml)
                     For i = 0 To dsActDet.Tables(0).Rows.Count - 1
                         If dsActDet.Tables(0).Rows(i)("grdrecstatus") <> "D" Then dsActDet.Tables(0).Rows(i)("grdrecstatus") = "U"
                     Next
@@ -814,16 +814,16 @@ Public Class OM_CommsnDetls
         Dim Arr2(2) As String
         Dim dsResult1 As New DataSet
         Dim intCounter As Integer
-        Dim strScreenID As String
+        Dim strPrimaryKey As String
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' strUnqID is rebuilt from the session fields, giving the same id FnConfirm opened the
             ' connection with.
             strUnqID = strMnuID & strUsrID & strLogDt
 
-            strScreenID = dsOM.Tables(strTName).Rows(0)("BrID") & "|" & dsOM.Tables(strTName).Rows(0)("PrdID") & "|" & dsOM.Tables(strTName).Rows(0)("BusnsDt") & "|" & dsOM.Tables(strTName).Rows(0)("InsCmpID")
-            strScrMVal = strScreenID
-            strScrDispVal = strScreenID
+            strPrimaryKey = dsOM.Tables(strTName).Rows(0)("BrID") & "|" & dsOM.Tables(strTName).Rows(0)("PrdID") & "|" & dsOM.Tables(strTName).Rows(0)("BusnsDt") & "|" & dsOM.Tables(strTName).Rows(0)("InsCmpID")
+            strScrMVal = strPrimaryKey
+            strScrDispVal = strPrimaryKey
 
             With objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -924,10 +924,10 @@ Public Class OM_CommsnDetls
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strUnqID = strMnuID & strUsrID & strLogDt
 
-            Dim strScreenID As String
-            strScreenID = dsOM.Tables(strTName).Rows(0)("BrID") & "|" & dsOM.Tables(strTName).Rows(0)("PrdID") & "|" & dsOM.Tables(strTName).Rows(0)("BusnsDt") & "|" & dsOM.Tables(strTName).Rows(0)("InsCmpID")
-            strScrMVal = strScreenID
-            strScrDispVal = strScreenID
+            Dim strPrimaryKey As String
+            strPrimaryKey = dsOM.Tables(strTName).Rows(0)("BrID") & "|" & dsOM.Tables(strTName).Rows(0)("PrdID") & "|" & dsOM.Tables(strTName).Rows(0)("BusnsDt") & "|" & dsOM.Tables(strTName).Rows(0)("InsCmpID")
+            strScrMVal = strPrimaryKey
+            strScrDispVal = strPrimaryKey
             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
             strTxnFlg = "Y"
             ' Any result other than "0" marks the record REJECT "Y" with the modifier and time. A
@@ -1042,7 +1042,7 @@ Public Class OM_CommsnDetls
             Dim i As Integer
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal
                 End If
             Next i
         Catch
@@ -1060,14 +1060,12 @@ Public Class OM_CommsnDetls
         Try
             Dim dsId As New DataSet
             Dim ds As New DataSet
-            Dim strID As String
             With objSeqGen
                 dsId = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID))
             End With
             If dsId.Tables.Count > 0 Then
                 If dsId.Tables(0).Rows.Count > 0 Then
-                    strID = dsId.Tables(0).Rows(0)("Value")
-                    Return strID
+                    Return dsId.Tables(0).Rows(0)("Value")
                 End If
             End If
         Catch
