@@ -192,7 +192,6 @@ Public Class OM_INSTargetEnt
 
 	Public Function FnFetchFrmDB(ByVal XMLStr As String, ByVal allowoverride As String) As String()
 		Dim FuncRetArr() As String
-		Dim purpose As String
 		Try
 			ReDim FuncRetArr(2)
 
@@ -220,10 +219,9 @@ Public Class OM_INSTargetEnt
 			' that connection.
 			strTxnFlg = "Y"
 
-			purpose = strOPRTN
 
 
-			Select Case purpose
+			Select Case strOPRTN
 				Case "N"   '********Validating KeyField 
 					'=======================================================
                     objBL.ScrXmlSchema = _ScrXmlSchema
@@ -265,7 +263,6 @@ Public Class OM_INSTargetEnt
 	Private Function FnGenID(ByVal strSeqUnqID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
 		Try
 			Dim DSSeq, DsByBrID As New DataSet
-			Dim seqvalue As String
 
 			DSSeq = objTTDepr.FnXMLToDS( _
 			objSeqGen.GetNextValue(strSeqUnqID, _
@@ -276,8 +273,7 @@ Public Class OM_INSTargetEnt
 				If DSSeq.Tables(0).Rows.Count > 0 Then
 					' Only the first row's "Value" column is read. With no table or no row the
 					' function ends without a Return and yields Nothing.
-					seqvalue = CStr(DSSeq.Tables(0).Rows(0)("Value"))
-					Return seqvalue
+					Return CStr(DSSeq.Tables(0).Rows(0)("Value"))
 				End If
 			End If
 		Catch
@@ -291,7 +287,6 @@ Public Class OM_INSTargetEnt
 	Private Function FnSetID(ByVal strSeqUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
 		Try
 			Dim DSGetSeq, DsByBrID As New DataSet
-            Dim RetStr As String
 
 			' The strBrID argument is replaced by the row's BrId here, so the value passed in is
 			' not used.
@@ -306,11 +301,9 @@ Public Class OM_INSTargetEnt
 			' used; otherwise the caller's ID stands. For example, strCurVal "105" with Changed
 			' "1" and Value "106" returns "106".
 			If DSGetSeq.Tables(0).Rows(0)("Changed") <> "0" Then
-                RetStr = CStr(DSGetSeq.Tables(0).Rows(0)("Value"))
-                Return RetStr
+                Return CStr(DSGetSeq.Tables(0).Rows(0)("Value"))
 			Else
-                RetStr = strCurVal
-                Return RetStr
+                Return strCurVal
 			End If
 
 		Catch
@@ -324,7 +317,6 @@ Public Class OM_INSTargetEnt
 
 	Public Function FnSetToDB(ByVal XMLStr As String, ByVal allowoverride As String) As String()
 		Dim FuncRetArr() As String
-		Dim purpose As String
 		Try
 			ReDim FuncRetArr(2)
 
@@ -344,11 +336,10 @@ Public Class OM_INSTargetEnt
             objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
            
 			strTxnFlg = "Y"
-			purpose = strOPRTN
 
 
 			' Tags not listed here fall through and return an array holding Nothing.
-			Select Case purpose
+			Select Case strOPRTN
 				'A new record
 				Case "NC", "MC", "A", "R", "GC"
 					'the action is based on the operation tag
@@ -695,7 +686,7 @@ Public Class OM_INSTargetEnt
 	''' </summary>
 	Private Function FnApprove(ByVal strUnqID As String, ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
 		Try
-			Dim strfetch, LstModDt, LstModBy As String
+			Dim msgcode, LstModDt, LstModBy As String
 			Dim ds1, dsup As DataSet
 			Dim dtarr As DataSet
 			Dim i As Integer
@@ -733,33 +724,33 @@ Public Class OM_INSTargetEnt
 					'Delete the record from unauth
 					struarr = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, OprBrID)
 					If struarr(0) = "-1" Then
-						strfetch = "P003"
+						msgcode = "P003"
 						'"P003" 'Approve Successfull
 					Else
-						strfetch = "Err014"
+						msgcode = "Err014"
 					End If
 				Else
-					strfetch = "Err014"
+					msgcode = "Err014"
 				End If
 			Else
 				' Codes "2" to "5" each select a process message and count as success, so the
 				' transaction commits without an entity update. Any other code rolls back.
 				If struarr(0) = "2" Then
-					strfetch = "P003"
+					msgcode = "P003"
 					struarr(0) = "-1"
 				ElseIf struarr(0) = "3" Then
-					strfetch = "P007"
+					msgcode = "P007"
 					struarr(0) = "-1"
 				ElseIf struarr(0) = "4" Then
-					strfetch = "P010"
+					msgcode = "P010"
 					struarr(0) = "-1"
 				ElseIf struarr(0) = "5" Then
-					strfetch = "P008"
+					msgcode = "P008"
 					struarr(0) = "-1"
 				End If
 			End If
 
-			strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strfetch, "PROCESS", objTTDepr.FNReadResource(strfetch, strlang, "MSG"), "")
+			strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, msgcode, "PROCESS", objTTDepr.FNReadResource(msgcode, strlang, "MSG"), "")
 
 			If struarr(0) = "-1" Then
 				FuncRetArr(0) = "-1"
@@ -1013,7 +1004,7 @@ Public Class OM_INSTargetEnt
 			DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
 			For i = 0 To DSet.Tables(0).Rows.Count - 1
 				If ItmVal <> "" Then
-					DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
+					DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal
 				End If
 			Next 'loop datset
 		Catch
@@ -1212,7 +1203,7 @@ Public Class OM_INSTargetEnt
 	''' </summary>
 	Private Function FnSetUnAuthorize(ByVal Xmlstr As String, ByVal UnqID As String, ByVal Oprtn As String, ByVal OprBrID As String, Optional ByVal ModDt As String = "", Optional ByVal ModBy As String = "") As String()
 		Try
-			Dim Maps(2) As String 
+			Dim StrLclRetVal(2) As String 
 			Dim UnAutharray(2) As String 
 			Dim dsup, dsunauth, dsent, dsUnAuthtmp, DsSet As DataSet
 
@@ -1222,69 +1213,69 @@ Public Class OM_INSTargetEnt
 				' For "MC" an existing pending record for this menu and target is updated in place
 				' with ModBy and ModDt. A new one is inserted with strUsrID and strLogDt.
 				If Oprtn = "MC" Then
-					Maps = .FnFetchFrmUnAuth(UnqID, strMnuID, strScrMVal, OprBrID)
-					If Maps(0) = "0" Then
+					StrLclRetVal = .FnFetchFrmUnAuth(UnqID, strMnuID, strScrMVal, OprBrID)
+					If StrLclRetVal(0) = "0" Then
 						' When _ParentMnuId is set and the parent has no pending record, the
 						' parent's record from _ParentXML is inserted first.
 						If Not _ParentMnuId = "" Then
 							'Check for the Parent Menu 
-							Maps = objUnAuth.FnFetchFrmUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID)
-							If Maps(0) = "0" Then
-								Maps = objUnAuth.FnInsertUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID, "", strUsrID, strLogDt, _ParentXML)
-								If Maps(0) = "-1" Then
+							StrLclRetVal = objUnAuth.FnFetchFrmUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID)
+							If StrLclRetVal(0) = "0" Then
+								StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID, "", strUsrID, strLogDt, _ParentXML)
+								If StrLclRetVal(0) = "-1" Then
 									' The child record is inserted only after the parent's pending
 									' record is written. Any result other than "-1" is normalised
 									' to "0".
-									Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-									If Not Maps(0) = "-1" Then
-										Maps(0) = "0"
+									StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+									If Not StrLclRetVal(0) = "-1" Then
+										StrLclRetVal(0) = "0"
 									End If
 								Else
-									Maps(0) = "0"
+									StrLclRetVal(0) = "0"
 								End If
 							Else
-								Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-								If Not Maps(0) = "-1" Then
-									Maps(0) = "0"
+								StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+								If Not StrLclRetVal(0) = "-1" Then
+									StrLclRetVal(0) = "0"
 								End If
 							End If
 						Else
-							Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-							If Not Maps(0) = "-1" Then
-								Maps(0) = "0"
+							StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+							If Not StrLclRetVal(0) = "-1" Then
+								StrLclRetVal(0) = "0"
 							End If
 						End If
 					Else
-						Maps = .FnUpdateUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", Xmlstr, ModBy, ModDt)
+						StrLclRetVal = .FnUpdateUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", Xmlstr, ModBy, ModDt)
 					End If
 				Else
 					If Not _ParentMnuId = "" Then
-						Maps = objUnAuth.FnFetchFrmUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID)
-						If Maps(0) = "0" Then
-							Maps = objUnAuth.FnInsertUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID, "", strUsrID, strLogDt, _ParentXML)
-							If Maps(0) = "-1" Then
-								Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-								If Not Maps(0) = "-1" Then
-									Maps(0) = "0"
+						StrLclRetVal = objUnAuth.FnFetchFrmUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID)
+						If StrLclRetVal(0) = "0" Then
+							StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, _ParentMnuId, strScrMVal, OprBrID, "", strUsrID, strLogDt, _ParentXML)
+							If StrLclRetVal(0) = "-1" Then
+								StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+								If Not StrLclRetVal(0) = "-1" Then
+									StrLclRetVal(0) = "0"
 								End If
 							Else
-								Maps(0) = "0"
+								StrLclRetVal(0) = "0"
 							End If
 						Else
-							Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-							If Not Maps(0) = "-1" Then
-								Maps(0) = "0"
+							StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+							If Not StrLclRetVal(0) = "-1" Then
+								StrLclRetVal(0) = "0"
 							End If
 						End If
 					Else
-						Maps = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
-						If Not Maps(0) = "-1" Then
-							Maps(0) = "0"
+						StrLclRetVal = objUnAuth.FnInsertUnAuth(UnqID, strMnuID, strScrMVal, OprBrID, "", strUsrID, strLogDt, Xmlstr)
+						If Not StrLclRetVal(0) = "-1" Then
+							StrLclRetVal(0) = "0"
 						End If
 					End If
 				End If
 			End With
-			Return Maps
+			Return StrLclRetVal
 		Catch
 			Throw
 		End Try
