@@ -150,8 +150,8 @@ Namespace OM_AgntEnt
                 objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)   'For Extracting XML element details to variable
 
                 Dim strbrid As String
-                Dim strcusid As String
-                Dim flgchkFn As String
+                Dim strAgentID As String
+                Dim strCusID As String
                 Dim resStat As String
                 Dim strAgentLName As String
                 Dim strCaption As String
@@ -182,16 +182,16 @@ Namespace OM_AgntEnt
                 ' NC and GC both insert a new agent record. GC also deletes the draft named by
                 ' HDU_PK_ID, inside the same transaction.
                 If Mode = "NC" Or Mode = "GC" Then
-                    strcusid = ds.Tables("INS_tAgentEnt").Rows(0)("AgentID")
+                    strAgentID = ds.Tables("INS_tAgentEnt").Rows(0)("AgentID")
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     strtxnflag = "Y"
                     StrLclRet(0) = "-1"
 
-                    flgchkFn = ds.Tables("INS_tAgentEnt").Rows(0)("CusID")
+                    strCusID = ds.Tables("INS_tAgentEnt").Rows(0)("CusID")
                     ' A result of "1" stops the save with validation V023 against the CusID
                     ' caption. Nothing has been written at this point, and the connection is
                     ' closed before returning.
-                    StrLclRet = objdal.FnIScusIDAnAgent(struniqueid, flgchkFn, strbrid)
+                    StrLclRet = objdal.FnIScusIDAnAgent(struniqueid, strCusID, strbrid)
 
                     If StrLclRet(0) = "1" Then
                         StrMsgParam = FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "INS_tAgentEnt", "CusID")
@@ -223,7 +223,7 @@ Namespace OM_AgntEnt
                         ' SetNextValue may hand back a different agent code than the one shown on
                         ' screen. When it does, the row, the screen XML and the BrId|AgentID key
                         ' are all rebuilt, and message P010 reports the new code to the user.
-                        AgentID = FuncAgentIDChk(struniqueid, strcusid, "AGENTID")
+                        AgentID = FuncAgentIDChk(struniqueid, strAgentID, "AGENTID")
 
                         If ds.Tables("INS_tAgentEnt").Rows(0)("AgentID") <> AgentID Then
                             ds.Tables("INS_tAgentEnt").Rows(0)("AgentID") = AgentID
@@ -513,7 +513,7 @@ Namespace OM_AgntEnt
             Dim dsLcl As DataSet
             Dim dsx As DataSet
             Dim strbrid As String
-            Dim strcusid As String
+            Dim strAgentID As String
             Dim strOprBrId As String
 
             Try
@@ -536,7 +536,7 @@ Namespace OM_AgntEnt
                 LoginTime = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evDateTime")
 
                 strbrid = ds.Tables("INS_tAgentEnt").Rows(0)("BrId")
-                strcusid = ds.Tables("INS_tAgentEnt").Rows(0)("AgentID")
+                strAgentID = ds.Tables("INS_tAgentEnt").Rows(0)("AgentID")
                 struniqueid = strScreen & strCrtdBy & LoginTime
 
                 strScrMnVal = ds.Tables("INS_tAgentEnt").Rows(0)("BrId") + "|" + ds.Tables("INS_tAgentEnt").Rows(0)("AgentID")
@@ -558,7 +558,7 @@ Namespace OM_AgntEnt
 
                     StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strOprBrId)
                     If StrLclRet(0) = "0" Then
-                        StrLclRet = objdal.FuncSel_sAgent(struniqueid, strcusid, strOprBrId)
+                        StrLclRet = objdal.FuncSel_sAgent(struniqueid, strAgentID, strOprBrId)
                         Dim dsres As DataSet
                         Dim dsdetail As DataSet
                         Dim dtddb As DataTable
@@ -591,7 +591,7 @@ Namespace OM_AgntEnt
                         Dim dsRecStat As New DataSet
                         ' "1" means a status row was found; its SendToEdit, LstModBy and LstModDt
                         ' fields are copied into the entity variables shown on screen.
-                        StrLclRet = objdal.FnFetchRecStat(struniqueid, strbrid, strcusid)
+                        StrLclRet = objdal.FnFetchRecStat(struniqueid, strbrid, strAgentID)
                         If StrLclRet(0) = "1" Then
                             dsRecStat = objTDll.FnXMLToDS(StrLclRet(1), "")
                             objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
@@ -619,7 +619,7 @@ Namespace OM_AgntEnt
                             ObjWELNONO.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strbrid, "N", "N")
                             Dim dsRecStatUn As New DataSet
 
-                            StrRet = objdal.FnFetchUnRecStat(struniqueid, strbrid, strcusid)
+                            StrRet = objdal.FnFetchUnRecStat(struniqueid, strbrid, strAgentID)
 
                             If StrRet(0) = "-1" Then
                                 dsRecStatUn = objTDll.FnXMLToDS(StrRet(1), "")
@@ -677,7 +677,7 @@ Namespace OM_AgntEnt
                     dsLcl = New DataSet
                     objBL.ScrXmlSchema = _ScrXmlSchema
                     objBL.ScrXmlCaption = _ScrXmlCaption
-                    StrLclRet = objdal.FuncSel_sAgent(struniqueid, strcusid, strOprBrId)
+                    StrLclRet = objdal.FuncSel_sAgent(struniqueid, strAgentID, strOprBrId)
 
                     ' Any status other than "1" is rendered as the live record in read-only form.
                     ' "1" returns the request data with message P019.
@@ -959,7 +959,6 @@ Namespace OM_AgntEnt
                                               ByVal AccessdDt As String, ByVal AccessdBy As String, _
                                               ByVal Oprtn As String) As String
             Dim dsres As DataSet
-            Dim strres As String
             Dim tblDS As New DataTable
             Dim resStatus() As String
             Dim strApprv As String
@@ -1001,9 +1000,7 @@ Namespace OM_AgntEnt
                     FnAssignToDSAdd(dsres, "SUBID", SubID)
                 End If
 
-                strres = objTDll.FnXMLInAttrFrmt(dsres)
-
-                Return strres
+                Return objTDll.FnXMLInAttrFrmt(dsres)
 
             Catch
                 Throw
