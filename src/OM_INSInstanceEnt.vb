@@ -256,14 +256,14 @@ Public Class OM_INSInstanceEnt
 
         Try
             Dim iRowIndex As Integer = dsTask.Tables("TBLOMTASK").Rows.Count - 1
-            Dim iNewRow As DataRow
+            Dim drNewRow As DataRow
             If IsNewDataRow = True Then
                 iRowIndex += 1
                 ' This test always holds after the increment, so IsNewDataRow always appends. For
                 ' example, with 3 rows the index becomes 3 and a fourth row is added.
                 If dsTask.Tables("TBLOMTASK").Rows.Count <= iRowIndex Then
-                    iNewRow = dsTask.Tables("TBLOMTASK").NewRow
-                    dsTask.Tables("TBLOMTASK").Rows.Add(iNewRow)
+                    drNewRow = dsTask.Tables("TBLOMTASK").NewRow
+                    dsTask.Tables("TBLOMTASK").Rows.Add(drNewRow)
                 End If
             End If
 
@@ -425,9 +425,7 @@ Public Class OM_INSInstanceEnt
                 ds = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
                 If ds.Tables.Count > 0 Then
                     If ds.Tables(0).Rows.Count > 0 Then
-                        Dim strVal As String
-                        strVal = ds.Tables(0).Rows(0).Item("Value")
-                        Return strVal
+                        Return ds.Tables(0).Rows(0).Item("Value")
                     End If
                 End If
             End With
@@ -452,9 +450,7 @@ Public Class OM_INSInstanceEnt
             ' displayed 105 with Changed "1" and Value 107 saves as 107, while Changed "0" keeps
             ' 105.
             If dss.Tables(0).Rows(0).Item("Changed") <> "0" Then
-                Dim strVal As String
-                strVal = dss.Tables(0).Rows(0).Item("Value")
-                Return strVal
+                Return dss.Tables(0).Rows(0).Item("Value")
             Else
                 Return strCurVal
             End If
@@ -474,9 +470,7 @@ Public Class OM_INSInstanceEnt
                 ds = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, ""), "")
                 If ds.Tables.Count > 0 Then
                     If ds.Tables(0).Rows.Count > 0 Then
-                        Dim strVal As String
-                        strVal = ds.Tables(0).Rows(0).Item("Value")
-                        Return strVal
+                        Return ds.Tables(0).Rows(0).Item("Value")
                     End If
                 End If
             End With
@@ -496,9 +490,7 @@ Public Class OM_INSInstanceEnt
             strPrdID = dsOM.Tables("INS_tInstEnt").Rows(0).Item("PrdId")
             dss = objTTDepr.FnXMLToDS(objseq.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBrID), "")
             If dss.Tables(0).Rows(0).Item("Changed") <> "0" Then
-                Dim strVal As String
-                strVal = dss.Tables(0).Rows(0).Item("Value")
-                Return strVal
+                Return dss.Tables(0).Rows(0).Item("Value")
             Else
                 Return strCurVal
             End If
@@ -548,7 +540,7 @@ Public Class OM_INSInstanceEnt
         Try
             Dim StrRetVal(2) As String
             Dim ds As New DataSet
-            Dim dscharges, dsNomin, DsApplntNomin, dsAddsren1, AcctNominLnkDetl As New DataSet
+            Dim dsNominGrid, dsNomin, DsApplntNomin, dsAddsren1, AcctNominLnkDetl As New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             StrScrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -587,8 +579,8 @@ Public Class OM_INSInstanceEnt
                         If dsNomin.Tables.Count > 0 Then
                             dsAdds = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml"), "")
                             Dim strXMLNomin As String = AcctNominLnkDetl.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml")
-                            dscharges = objTTDepr.FnXMLToDS(strXMLNomin, "")
-                            DsApplntNomin = dscharges.Copy()
+                            dsNominGrid = objTTDepr.FnXMLToDS(strXMLNomin, "")
+                            DsApplntNomin = dsNominGrid.Copy()
                         End If
                     End If
 
@@ -599,24 +591,24 @@ Public Class OM_INSInstanceEnt
                             dsNomin = New DataSet
                             dsNomin = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml"), "")
                             Dim irow As Integer
-                            ' dscharges is filled only in the block above. Both blocks test the
+                            ' dsNominGrid is filled only in the block above. Both blocks test the
                             ' same non-empty grid condition, so they must change together.
-                            For irow = 0 To dscharges.Tables(0).Rows.Count - 1
+                            For irow = 0 To dsNominGrid.Tables(0).Rows.Count - 1
                                 ' Here every row marked IfExist "N" gets a fresh NominID, even if
                                 ' one was already typed in. In the modify path the row must also
                                 ' have a blank ID.
-                                If dscharges.Tables(0).Rows(irow).Item("IfExist") = "N" Then
+                                If dsNominGrid.Tables(0).Rows(irow).Item("IfExist") = "N" Then
                                     ' Each new nominee takes one value from the "NOM" sequence
                                     ' with no branch. The number may differ from any ID the screen
                                     ' displayed.
-                                    dscharges.Tables(0).Rows(irow).Item("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
-                                    Dim strNominiId As String = dscharges.Tables(0).Rows(irow).Item("NominID")
+                                    dsNominGrid.Tables(0).Rows(irow).Item("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
+                                    Dim strNominiId As String = dsNominGrid.Tables(0).Rows(irow).Item("NominID")
                                     StrMsgParam = FnReadCaption(_ScrXmlCaption, "DEP_tApplntNomneeDetl", "NominID")
                                     StrMsgParam = FnAssgnMsgParam(StrMsgParam, "| is : " & strNominiId)
                                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "", "PROCESS", StrMsgParam, "")
-                                    ' DsApplntNomin and dscharges were parsed from the same grid
+                                    ' DsApplntNomin and dsNominGrid were parsed from the same grid
                                     ' XML, so row irow refers to the same nominee in both.
-                                    DsApplntNomin.Tables(0).Rows(irow).Item("NominID") = dscharges.Tables(0).Rows(irow).Item("NominID")
+                                    DsApplntNomin.Tables(0).Rows(irow).Item("NominID") = dsNominGrid.Tables(0).Rows(irow).Item("NominID")
                                 End If
                             Next
                             ' The grid XML is rewritten with the generated IDs before FnConfirm
@@ -682,7 +674,7 @@ Public Class OM_INSInstanceEnt
             Dim StrRetVal(2) As String
             Dim StrLclRet(2) As String
             Dim dsInst As New DataSet
-            Dim dlFetchRec As New DataSet
+            Dim dsFetchRecStatus As New DataSet
             Dim StrLclValues(2) As String
             Dim dsAcctNomin As New DataSet
             Dim dtParent As New DataTable("INS_tInstEnt")
@@ -695,7 +687,6 @@ Public Class OM_INSInstanceEnt
             Dim strbrid As String
             Dim strNomiBrID As String
             Dim intRowCount As Integer
-            Dim objcls As clsDAL_INSInstanceEnt = objdal
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             ' Uses the class strconn set earlier in FnFetchFrmDB and reopens the connection under
@@ -735,7 +726,7 @@ Public Class OM_INSInstanceEnt
             ' the message mapping below.
             If (strOPRTN = "M" And StrLclRet(0) = "0") Or strOPRTN <> "M" Then
 
-                StrLclRet = objcls.SelectEnty(strUnqID, strbrid, strPrdID, strAcctID, strCusID, StrScrId)
+                StrLclRet = objdal.SelectEnty(strUnqID, strbrid, strPrdID, strAcctID, strCusID, StrScrId)
                 If StrLclRet(0) = "-1" Then
                     dsInst = objTTDepr.FnXMLToDS(StrLclRet(1), "")
 
@@ -830,10 +821,10 @@ Public Class OM_INSInstanceEnt
                 If strOPRTN = "M" Or strOPRTN = "V" Then
                     StrLclValues = objdal.FnFetchRecStatus(strUnqID, strbrid, strPrdID, strAcctID)
                     If StrLclValues(0) = "-1" Then
-                        dlFetchRec = objTTDepr.FnXMLToDS(StrLclValues(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dlFetchRec.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dlFetchRec.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dlFetchRec.Tables(0).Rows(0).Item("LstModDt"))
+                        dsFetchRecStatus = objTTDepr.FnXMLToDS(StrLclValues(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsFetchRecStatus.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsFetchRecStatus.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsFetchRecStatus.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
 
@@ -1099,7 +1090,7 @@ Public Class OM_INSInstanceEnt
             Dim blnChklist, checklistexists As Boolean
             Dim dsdraft, dsadds, dsAddsAct, dsAddsrel As New DataSet
             Dim dsAssetDetl, ds, dsCharges As DataSet
-            Dim dsRelX As New DataSet
+            Dim dsNominGrid As New DataSet
             Dim dsExist, dsrel, dschrg, dsChrgAllXML, dsChrgAll, dsAsts As DataSet
             Dim dsNomin, dsNomin1, dsAcctNomin1 As New DataSet
             Dim dsAddsnom, dsAddsnomstau, AcctNominLnkDetl As DataSet
@@ -1203,22 +1194,22 @@ Public Class OM_INSInstanceEnt
                     If dsNomin.Tables.Count > 0 Then
                         Dim Newsetnomin1 As String
                         Dim strXMLNomin As String = dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml")
-                        dsRelX = objTTDepr.FnXMLToDS(strXMLNomin, "")
-                        dsAcctNomin1 = dsRelX.Copy()
+                        dsNominGrid = objTTDepr.FnXMLToDS(strXMLNomin, "")
+                        dsAcctNomin1 = dsNominGrid.Copy()
 
                         Dim iRow As Integer
-                        For iRow = 0 To dsRelX.Tables(0).Rows.Count - 1
+                        For iRow = 0 To dsNominGrid.Tables(0).Rows.Count - 1
                             ' In the modify path, a row gets a new number only when it is new and
                             ' its NominID is blank. An ID already entered on a new row is kept.
-                            If dsRelX.Tables(0).Rows(iRow).Item("IfExist") = "N" _
-                                       And Trim(dsRelX.Tables(0).Rows(iRow).Item("NominID")) = "" Then
-                                dsRelX.Tables(0).Rows(iRow).Item("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
+                            If dsNominGrid.Tables(0).Rows(iRow).Item("IfExist") = "N" _
+                                       And Trim(dsNominGrid.Tables(0).Rows(iRow).Item("NominID")) = "" Then
+                                dsNominGrid.Tables(0).Rows(iRow).Item("NominID") = FnSetAutoNum(strUnqID, "NOM", "")
 
-                                Newsetnomin1 = dsRelX.Tables(0).Rows(iRow).Item("NominID")
+                                Newsetnomin1 = dsNominGrid.Tables(0).Rows(iRow).Item("NominID")
                                 StrMsgParam = FnReadCaption(_ScrXmlCaption, "DEP_tApplntNomneeDetl", "NominID")
                                 StrMsgParam = FnAssgnMsgParam(StrMsgParam, "| is : " & Newsetnomin1)
                                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "", "PROCESS", StrMsgParam, "")
-                                dsAcctNomin1.Tables(0).Rows(iRow).Item("NominID") = dsRelX.Tables(0).Rows(iRow).Item("NominID")
+                                dsAcctNomin1.Tables(0).Rows(iRow).Item("NominID") = dsNominGrid.Tables(0).Rows(iRow).Item("NominID")
                             End If
                         Next
                     End If
@@ -1247,8 +1238,8 @@ Public Class OM_INSInstanceEnt
                     If dsNomin.Tables.Count > 0 Then
                         dsNomin1 = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml"), "")
                         Dim strXMLNomin As String = dsAdds.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml")
-                        dsRelX = objTTDepr.FnXMLToDS(strXMLNomin, "")
-                        dsAcctNomin1 = dsRelX.Copy
+                        dsNominGrid = objTTDepr.FnXMLToDS(strXMLNomin, "")
+                        dsAcctNomin1 = dsNominGrid.Copy
                     End If
                 End If
                 dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsAcctNomin1)
@@ -1257,14 +1248,14 @@ Public Class OM_INSInstanceEnt
                     dsNomin = New DataSet
                     dsNomin = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("NomineeDetails_GrdXml"), "")
                     If dsNomin.Tables.Count > 0 Then
-                        ' dsNomin1 and dsRelX were parsed from the same grid XML, so index i names
+                        ' dsNomin1 and dsNominGrid were parsed from the same grid XML, so index i names
                         ' the same nominee in both.
                         For i = 0 To dsNomin1.Tables(0).Rows.Count - 1
                             If dsNomin1.Tables(0).Rows(i).Item("NomAdd") <> "" Then
                                 dsAddsnom = New DataSet
                                 ' Each nominee address is stored with purpose "NOM", the nominee
                                 ' ID as owner and sub ID 1.
-                                FnAssignAddsToDS(dsAddsnom, "NOM", dsRelX.Tables(0).Rows(i).Item("NominID"), 1, dsNomin1.Tables(0).Rows(i).Item("NomAdd"), strBusnsDt, strUsrID, strOPRTN, dsRelX.Tables(0).Rows(i).Item("IfExist"))
+                                FnAssignAddsToDS(dsAddsnom, "NOM", dsNominGrid.Tables(0).Rows(i).Item("NominID"), 1, dsNomin1.Tables(0).Rows(i).Item("NomAdd"), strBusnsDt, strUsrID, strOPRTN, dsNominGrid.Tables(0).Rows(i).Item("IfExist"))
                                 StrRetVal = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAddsnom), strInstlId, "")
                                 ' The first failed address save stops the loop. The "0" status
                                 ' then rolls back the whole save.
@@ -1450,7 +1441,7 @@ Public Class OM_INSInstanceEnt
             End If
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If Not strItmVal = "" Then
-                    DSet.Tables(0).Rows(i).Item(strItmName) = strItmVal.ToString
+                    DSet.Tables(0).Rows(i).Item(strItmName) = strItmVal
                 End If
             Next
         Catch
@@ -1740,7 +1731,7 @@ Public Class OM_INSInstanceEnt
 
             For j = 0 To DSet.Tables(0).Rows.Count - 1
                 If Not ItmVal = "" Then
-                    DSet.Tables(0).Rows(j).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(j).Item(ItmName) = ItmVal
                 End If
 
             Next
@@ -1858,7 +1849,7 @@ Public Class OM_INSInstanceEnt
 
         Try
             dsOM = New DataSet
-            Dim OprrMnuid As New Collection
+            Dim ListValColl As New Collection
             Dim ListNameColl As New Collection
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, strerrmsg, _ScrXmlSchema)
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -1866,8 +1857,8 @@ Public Class OM_INSInstanceEnt
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
             strUnqID = strUsrID & strMnuID & strLogDt
 
-            OprrMnuid.Add(objBSyGen.FnRtnEntColValue(ColnEntVar, "EVMNUID"))
-            OprrMnuid.Add(objBSyGen.FnRtnEntColValue(ColnEntVar, "EVBRID"))
+            ListValColl.Add(objBSyGen.FnRtnEntColValue(ColnEntVar, "EVMNUID"))
+            ListValColl.Add(objBSyGen.FnRtnEntColValue(ColnEntVar, "EVBRID"))
 
             ListNameColl.Add("p_MnuID")
             ListNameColl.Add("p_BrID")
@@ -1875,7 +1866,7 @@ Public Class OM_INSInstanceEnt
 
             objDALBSy.FuncInitComp()
 
-            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, OprrMnuid, ListNameColl)
+            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, ListValColl, ListNameColl)
             Return objTTDepr.FnDSToXML(dsOM)
 
         Catch
