@@ -113,12 +113,12 @@ Partial Public Class OM_INSPolcyPlan
 
     'Function to fetch data from Database
     Public Function FnFetchFrmDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
-        Dim ObjDATxn As New WELNONO.DAL_WELNONO.clsWELNONO
+        Dim objclsBSy As New WELNONO.DAL_WELNONO.clsWELNONO
         Dim dsAL As New DataSet
         Dim ObjTrx As New WELNONO.WELNONOGEN.clsWELNONOGEN
         Dim ObjDATxn1 As New WELNONO.DAL_WELNONO.clsWELNONO
         Dim ReturnStringA(2) As String
-        Dim strPrdt As String
+        Dim strPrimaryKey As String
         Dim strMenuID As String
         Dim strUserID As String
         Dim strLoginDt As String
@@ -152,9 +152,9 @@ Partial Public Class OM_INSPolcyPlan
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
             ObjDB.FuncCreateConnection(strUniqueID, strConStr)
             objAuth.FuncInitComp()
-            ' Column 0 of the first plan row is the record key; strPrdt and strPolicyID both start
-            ' from it.
-            strPrdt = ds.Tables("INS_tPolicyPlanEnt").Rows(0)(0)
+            ' Column 0 of the first plan row is the record key; strPrimaryKey and strPolicyID both
+            ' start from it.
+            strPrimaryKey = ds.Tables("INS_tPolicyPlanEnt").Rows(0)(0)
             strPolicyID = ds.Tables("INS_tPolicyPlanEnt").Rows(0)(0)
             ' The operator's branch from the header is written into the control table, so the
             ' reply carries it back.
@@ -169,8 +169,8 @@ Partial Public Class OM_INSPolcyPlan
                     ' built. That ID is then the key for the status lookup.
                     strPolicyID = FnGenID(strUnqID, "POLCYPLN")
                     ds.Tables("INS_tPolicyPlanEnt").Rows(0)("PolicyID") = strPolicyID
-                    strPrdt = strPolicyID
-                    ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrdt, False)
+                    strPrimaryKey = strPolicyID
+                    ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrimaryKey, False)
                     If ArrStrPK(0) = "-1" Then
                         ds = objthedll.FnXMLToDS(ArrStrPK(1), "")
                         If (ds.Tables(0).Rows.Count) <> 0 Then
@@ -192,7 +192,7 @@ Partial Public Class OM_INSPolcyPlan
                     ' Columns 1, 2 and 3 are passed by position here, while FnSetToDB passes
                     ' columns 1, 3 and 5 for the same checks. A "0" from check 1 stops with its
                     ' message.
-                    ReturnStringTT = ObjBL.FnChkPolicyDet(strUniqueID, strPrdt, ds.Tables("INS_tPolicyPlanEnt").Rows(0)(1), _
+                    ReturnStringTT = ObjBL.FnChkPolicyDet(strUniqueID, strPrimaryKey, ds.Tables("INS_tPolicyPlanEnt").Rows(0)(1), _
                                                           ds.Tables("INS_tPolicyPlanEnt").Rows(0)(2), _
                                                           ds.Tables("INS_tPolicyPlanEnt").Rows(0)(3), 1, StrErrMsg, StrLang)
 
@@ -205,13 +205,13 @@ Partial Public Class OM_INSPolcyPlan
                         ' A record that has an unauthorized copy is answered from that copy. Code
                         ' "6" adds message P009. Any code other than "6" or "0" means slot 1
                         ' carries the copy. A "0" falls back to the stored record.
-                        ReturnStringTT = objAuth.FnFetchFrmUnAuth(strUniqueID, strMenuID, strPrdt, strBranchID)
+                        ReturnStringTT = objAuth.FnFetchFrmUnAuth(strUniqueID, strMenuID, strPrimaryKey, strBranchID)
                         If ReturnStringTT(0) = "6" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", StrLang, "MSG"), "")
                             ReturnStringTT(1) = StrErrMsg
                             ReturnStringTT(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                         ElseIf ReturnStringTT(0) <> "0" Then
-                            ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrdt, False)
+                            ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrimaryKey, False)
                             ' FuncGetHeadStatus returns "-1" when the record is found, with its
                             ' XML in slot 1. Any other code leads to message P019.
                             If ArrStrPK(0) = "-1" Then
@@ -228,10 +228,10 @@ Partial Public Class OM_INSPolcyPlan
                             ' column, so the result is parsed twice: once for the row, then again
                             ' for the record it holds.
                             ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0)("XmlStr"), "")
-                            ObjDATxn.FnReturnRecStatusEnt(strUniqueID, StrLang, strMenuID, strPrdt, HeaderCol, strOPRTN, strBranchID, "N", "N")
+                            objclsBSy.FnReturnRecStatusEnt(strUniqueID, StrLang, strMenuID, strPrimaryKey, HeaderCol, strOPRTN, strBranchID, "N", "N")
                             ReturnStringTT(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                         Else
-                            ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrdt, False)
+                            ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrimaryKey, False)
                             If ArrStrPK(0) = "-1" Then
                                 dsAL = objTTDepr.FnXMLToDS(ArrStrPK(1), "")
 
@@ -276,11 +276,11 @@ Partial Public Class OM_INSPolcyPlan
                     End If
                     ds = objthedll.FnXMLToDS(ReturnStringTT(1), "")
                     ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0)("XmlStr"), "")
-                    ObjDATxn.FnReturnRecStatusEnt(strUniqueID, StrLang, strMenuID, strPrdt, HeaderCol, strOPRTN, strBranchID, "N", "N")
+                    objclsBSy.FnReturnRecStatusEnt(strUniqueID, StrLang, strMenuID, strPrimaryKey, HeaderCol, strOPRTN, strBranchID, "N", "N")
                     ReturnStringTT(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                     Return ReturnStringTT
                 Case "V"
-                    ReturnStringTT = ObjBL.FnChkPolicyDet(strUniqueID, strPrdt, ds.Tables("INS_tPolicyPlanEnt").Rows(0)(1), _
+                    ReturnStringTT = ObjBL.FnChkPolicyDet(strUniqueID, strPrimaryKey, ds.Tables("INS_tPolicyPlanEnt").Rows(0)(1), _
                                                           ds.Tables("INS_tPolicyPlanEnt").Rows(0)(2), _
                                                           ds.Tables("INS_tPolicyPlanEnt").Rows(0)(3), 1, StrErrMsg, StrLang)
 
@@ -293,7 +293,7 @@ Partial Public Class OM_INSPolcyPlan
                         ' This is the same lookup as in the modify path except that the third
                         ' argument is True. The view path also adds no LstModBy or LstModDt
                         ' columns.
-                        ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrdt, True)
+                        ArrStrPK = objDAL.FuncGetHeadStatus(strUniqueID, strPrimaryKey, True)
                         If ArrStrPK(0) = "-1" Then
                             dsAL = objTTDepr.FnXMLToDS(ArrStrPK(1), "")
 
@@ -343,7 +343,7 @@ Partial Public Class OM_INSPolcyPlan
     Public Function FnDeleteFrmDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
         Dim dsAL As New DataSet
         Dim parColCollOut() As Collection
-        Dim strPrdt As String
+        Dim strPrimaryKey As String
         Dim strMenuID As String
         Dim strUserID As String
         Dim strLoginDt As String
@@ -368,7 +368,7 @@ Partial Public Class OM_INSPolcyPlan
             StrLang = objBSyGen.FnRtnEntColValue(parColCollOut, "evUsrBrwLang")
 
             ' ''Code for Application Specific
-            strPrdt = ds.Tables(0).Rows(0)(0)
+            strPrimaryKey = ds.Tables(0).Rows(0)(0)
             strConStr = objBConfg.GetCnStr
             ObjDATxn2.FuncCreateConnection(strUniqueID, strConStr)
             ' Unauthorized copies are removed first, and the main record is deleted only when that
@@ -376,9 +376,9 @@ Partial Public Class OM_INSPolcyPlan
             ' when the record was deleted; otherwise, or on an exception, both are rolled back.
             ObjDATxn2.FuncBeginTransaction(strUniqueID, DAComCon.UdtTransactionLevel.ReadCommitted)
             objDAL.ScrXmlSchema = ScrXmlSchema
-            StrResult = objAuth.FnDelUnAuthRecs(strUniqueID, strMenuID, strPrdt, strBranchID)
+            StrResult = objAuth.FnDelUnAuthRecs(strUniqueID, strMenuID, strPrimaryKey, strBranchID)
             If StrResult(0) = "-1" Then
-                StrResult = objDAL.FnDelete(strUniqueID, strPrdt)
+                StrResult = objDAL.FnDelete(strUniqueID, strPrimaryKey)
                 If StrResult(0) = "-1" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
                 Else
@@ -410,7 +410,7 @@ Partial Public Class OM_INSPolcyPlan
         Dim strStatus As String
         Dim strPrimaryKey As String
         Dim ID As String
-        Dim strd As String
+        Dim strDate As String
 
         Try
             dsTemp = New DataSet
@@ -424,7 +424,7 @@ Partial Public Class OM_INSPolcyPlan
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
-            strd = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            strDate = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
             Operation = objBSyGen.FnRtnEntColValue(HeaderCol, "evOprtnTag")
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
 
@@ -432,7 +432,7 @@ Partial Public Class OM_INSPolcyPlan
             strPrimaryKey = Detailds.Tables(0).Rows(0)(0)
             strPKID = Detailds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             'Getting Unique Id
-            UniqueId = StrScrId & StrCtdBy & strd
+            UniqueId = StrScrId & StrCtdBy & strDate
 
             ConStr = objBConfg.GetCnStr
             ObjDB.FuncCreateConnection(UniqueId, ConStr)
@@ -613,10 +613,8 @@ Partial Public Class OM_INSPolcyPlan
             ColCollOut.Add("p_MnuID")
             ColCollOut.Add("p_BrID")
             objDALBSy.FuncInitComp()
-            Dim strXMLOutput As String
             dsAL = objDALBSy.FnRtnListItem(strUnqID, strPurpose, ColCollInp, ColCollOut)
-            strXMLOutput = objthedll.FnDSToXML(dsAL)
-            Return strXMLOutput
+            Return objthedll.FnDSToXML(dsAL)
 
         Catch ex As Exception
             Throw
@@ -867,7 +865,7 @@ Partial Public Class OM_INSPolcyPlan
         Dim StrScrValue(2) As String
         Dim StrStatus As String
         Dim strPrimaryKey As String
-        Dim StrScrValDaly(2) As String
+        Dim StrUnauth(2) As String
         Dim strRowBrID As String
 
 
@@ -898,17 +896,17 @@ Partial Public Class OM_INSPolcyPlan
                 ' The first unauthorized copy is keyed by screen ID. When a parent menu is set, the
                 ' parent menu gets a copy of ParentXML unless it has one, and then a copy is keyed
                 ' by menu ID.
-                StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrScrId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
+                StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrScrId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
 
 
                 If Not _ParentMnuId = "" Then
-                    StrScrValDaly = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId)
-                    If StrScrValDaly(0) = "0" Then
-                        StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, _ParentXML)
-                        If StrScrValDaly(0) = "-1" Then
-                            StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
+                    StrUnauth = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId)
+                    If StrUnauth(0) = "0" Then
+                        StrUnauth = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, _ParentXML)
+                        If StrUnauth(0) = "-1" Then
+                            StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
 
-                            If Not StrScrValDaly(0) = "-1" Then
+                            If Not StrUnauth(0) = "-1" Then
                                 ErrorFlag = 1
                             End If
 
@@ -916,13 +914,13 @@ Partial Public Class OM_INSPolcyPlan
                             ErrorFlag = 1
                         End If
                     Else
-                        StrScrValDaly = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
-                        If Not StrScrValDaly(0) = "-1" Then
+                        StrUnauth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strPrimaryKey, StrBrId, strRowBrID, StrCtdBy, StrCtdDt, Str_Xml_Msg)
+                        If Not StrUnauth(0) = "-1" Then
                             ErrorFlag = 1
                         End If
                     End If
                 Else
-                    If Not StrScrValDaly(0) = "-1" Then
+                    If Not StrUnauth(0) = "-1" Then
                         ErrorFlag = 1
                     End If
                 End If
@@ -939,7 +937,7 @@ Partial Public Class OM_INSPolcyPlan
         Dim strXMLMsg As String
         Dim strHisTag As String
         Dim StrScrValue(3) As String
-        Dim StrScrValDaly() As String
+        Dim StrUnauth() As String
         Try
 
 
@@ -953,8 +951,8 @@ Partial Public Class OM_INSPolcyPlan
             ' updates the main record directly with flag "N".
             StrScrValue = objAuth.FnChkApprv(UniqueId, StrMnuId)
             If Not StrScrValue(0) = "0" Then
-                StrScrValDaly = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, strActCode, StrBrId)
-                If StrScrValDaly(0) = "0" Then
+                StrUnauth = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, strActCode, StrBrId)
+                If StrUnauth(0) = "0" Then
                     objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strActCode, StrBrId, "", StrCtdBy, StrCtdDt, strXMLMsg)
                 Else
                     objAuth.FnUpdateUnAuth(UniqueId, StrMnuId, strActCode, StrBrId, "", strXMLMsg, StrCtdBy, StrCtdDt)
@@ -971,7 +969,7 @@ Partial Public Class OM_INSPolcyPlan
     End Function
 
     Public Function FnReject() As String
-        Dim strall(3) As String
+        Dim StrResult(3) As String
         Dim strCode As String
         Dim strHisTag As String
 
@@ -982,14 +980,14 @@ Partial Public Class OM_INSPolcyPlan
 
         ' The unauthorized copy is rejected, the main record is updated with flag "R", and the
         ' copy is deleted whatever the update returned. Messages are read in StrLang.
-        strall = objAuth.FnReject(UniqueId, StrMnuId, strCode, StrBrId)
+        StrResult = objAuth.FnReject(UniqueId, StrMnuId, strCode, StrBrId)
 
         ''Call DAL for the Reject function.
-        strall = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(Detailds), StrScrId, strHisTag, StrCtdBy, StrCtdDt, Operation, "R")
+        StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(Detailds), StrScrId, strHisTag, StrCtdBy, StrCtdDt, Operation, "R")
 
         objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strCode, StrBrId)
 
-        If strall(0) = "-1" Then
+        If StrResult(0) = "-1" Then
             StrMsgId = "P004"
         Else
             StrMsgId = "E001"
@@ -1001,7 +999,7 @@ Partial Public Class OM_INSPolcyPlan
     Public Function FnApprove() As String
         Dim strCode As String
         Dim strHisTag As String
-        Dim strall(3) As String
+        Dim StrResult(3) As String
         Try
 
 
@@ -1009,18 +1007,18 @@ Partial Public Class OM_INSPolcyPlan
 
             strHisTag = FnIsHistory(UniqueId, StrScrId, StrMnuId)
 
-            strall = objAuth.FnApprove(UniqueId, StrMnuId, strCode, StrBrId, StrCtdBy, StrCtdDt)
+            StrResult = objAuth.FnApprove(UniqueId, StrMnuId, strCode, StrBrId, StrCtdBy, StrCtdDt)
 
             ' With code "1" the approved data comes back wrapped: the outer XML holds the record
             ' XML in its first column, which is parsed again. The record is then written to the
             ' main table with flag "N", and the copy is deleted only when that write succeeds.
-            If strall(0) = "1" Then
-                ds = objthedll.FnXMLToDS(strall(1), "")
+            If StrResult(0) = "1" Then
+                ds = objthedll.FnXMLToDS(StrResult(1), "")
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0)(0), "")
 
-                strall = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, strHisTag, StrCtdBy, StrCtdDt, Operation, "N")
+                StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, strHisTag, StrCtdBy, StrCtdDt, Operation, "N")
 
-                If strall(0) = "-1" Then
+                If StrResult(0) = "-1" Then
                     objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strCode, StrBrId)
                     StrMsgId = "P003"
                 Else
@@ -1030,14 +1028,14 @@ Partial Public Class OM_INSPolcyPlan
                 ' Code "2" is reported as P003 and its status is forced to "-1". Codes "3" and "5"
                 ' give P007, and "4" gives P008. Any other code leaves StrMsgId as an earlier call
                 ' on this instance set it.
-                If strall(0) = "2" Then
+                If StrResult(0) = "2" Then
                     StrMsgId = "P003"
-                    strall(0) = "-1"
-                ElseIf strall(0) = "3" Then
+                    StrResult(0) = "-1"
+                ElseIf StrResult(0) = "3" Then
                     StrMsgId = "P007"
-                ElseIf strall(0) = "4" Then
+                ElseIf StrResult(0) = "4" Then
                     StrMsgId = "P008"
-                ElseIf strall(0) = "5" Then
+                ElseIf StrResult(0) = "5" Then
                     StrMsgId = "P007"
                 End If
             End If
@@ -1051,7 +1049,6 @@ Partial Public Class OM_INSPolcyPlan
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
         Dim DSCBS As DataSet
         Dim dsComp As DataSet
-        Dim strCompID As String
         Try
             DSCBS = New DataSet
             dsComp = New DataSet
@@ -1061,8 +1058,7 @@ Partial Public Class OM_INSPolcyPlan
                 DSCBS = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
                 If (DSCBS.Tables.Count > 0) Then
                     If DSCBS.Tables(0).Rows.Count > 0 Then
-                        strCompID = DSCBS.Tables(0).Rows(0)("Value")
-                        Return strCompID
+                        Return DSCBS.Tables(0).Rows(0)("Value")
                     End If
                 End If
             End With

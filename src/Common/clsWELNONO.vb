@@ -17,10 +17,6 @@ Namespace DAL_WELNONO
             Return DAComCon.GetCnStr()
         End Function
 
-        Public Function FuncCreateConnection(ByVal strKey As String, ByVal strConn As String) As Boolean
-            Return New DAComCon().FuncCreateConnection(strKey, strConn)
-        End Function
-
         ''' <summary>
         ''' Runs the list query of the purpose, with each value bound to the parameter that names
         ''' holds at the same position (p_MnuID gives @p_MnuID). An unknown purpose gives an empty
