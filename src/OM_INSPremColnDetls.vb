@@ -59,7 +59,7 @@ Partial Public Class OM_INSPremColnDetls
         Dim StrRtvField(2), StrRtvValue(2), StrRetValue(2) As String
         Dim Ret(2), RetArray(2) As String
         Dim StrMnuId, StrCtdBy, StrCtdDt, StrBrId As String
-        Dim StrScrCodeID As String
+        Dim DateStr As String
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
@@ -74,8 +74,8 @@ Partial Public Class OM_INSPremColnDetls
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
             StrScrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evScrId")
-            StrScrCodeID = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
-            StrScrDID = StrMnuId & StrCtdBy & StrScrCodeID
+            DateStr = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            StrScrDID = StrMnuId & StrCtdBy & DateStr
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
             ObjDB.FuncCreateConnection(StrScrDID, ConStr)
             objAuth.FuncInitComp()
@@ -303,11 +303,11 @@ Partial Public Class OM_INSPremColnDetls
 #Region "Delete records by Maker / Checker "
     Public Function FnDeleteFrmDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
         Dim ColnEntVar() As Collection
-        Dim StrAcct, StrScrCode, StrMnuId, StrCtdBy, StrCtdDt, StrBrId As String
+        Dim StrAcct, DateStr, StrMnuId, StrCtdBy, StrCtdDt, StrBrId As String
         Dim StrScrDID, ConStr As String
         Dim Objdat As New TTDataAccess.FRW.TTDataAccess.DAComCon
         Dim dsClone As New DataSet
-        Dim strBrCode, strBrName, Schm_Code, SubSchmCode As String
+        Dim strBrCode, SchmCode, SubSchmCode, OverDueProcessDt As String
         Try
             Dim StrRet(2) As String
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, ds, StrErrMsg, _ScrXmlSchema)
@@ -317,15 +317,15 @@ Partial Public Class OM_INSPremColnDetls
             StrCtdDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             StrScrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
-            StrScrCode = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            StrScrDID = StrMnuId & StrCtdBy & StrScrCode
+            DateStr = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            StrScrDID = StrMnuId & StrCtdBy & DateStr
 
             StrLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strBrCode = ds.Tables(0).Rows(0).Item(1)
-            strBrName = ds.Tables(0).Rows(0).Item(3)
-            Schm_Code = ds.Tables(0).Rows(0).Item(5)
-            SubSchmCode = ds.Tables(0).Rows(0).Item(6)
-            StrAcct = strBrCode + "|" + strBrName + "|" + Schm_Code + "|" + SubSchmCode
+            SchmCode = ds.Tables(0).Rows(0).Item(3)
+            SubSchmCode = ds.Tables(0).Rows(0).Item(5)
+            OverDueProcessDt = ds.Tables(0).Rows(0).Item(6)
+            StrAcct = strBrCode + "|" + SchmCode + "|" + SubSchmCode + "|" + OverDueProcessDt
 
             ConStr = objBConfg.GetCnStr
             Objdat.FuncCreateConnection(StrScrDID, ConStr)
@@ -333,7 +333,7 @@ Partial Public Class OM_INSPremColnDetls
             objDAL.ScrXmlSchema = ScrXmlSchema
             StrRet = objAuth.FnDelUnAuthRecs(StrScrDID, StrMnuId, StrAcct, StrBrId)
             If StrRet(0) = "-1" Then
-                StrRet = objDAL.FnDelete(StrScrDID, strBrCode, strBrName, Schm_Code, SubSchmCode)
+                StrRet = objDAL.FnDelete(StrScrDID, strBrCode, SchmCode, SubSchmCode, OverDueProcessDt)
                 If StrRet(0) = "-1" Then
                     StrMsgId = "P002"
                 Else
@@ -363,14 +363,14 @@ Partial Public Class OM_INSPremColnDetls
 
     Public Function FnSetToDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
         Dim ds As DataSet
-        Dim DateStr, BrID, SchmCode, SubSchmCode, PerID As String
+        Dim DateStr, BrID, SchmCode, SubSchmCode, OverDueProcessDt As String
         Dim StrAcct, StrRtn As String
 
         Try
             ds = New DataSet
             StrRet(0) = "-1"
             StrRtn = "-1"
-            ErrorFlag = CStr(0)
+            ErrorFlag = "0"
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, Detailds, StrErrMsg, _ScrXmlSchema)
 
             StrMnuId = objBSyGen.FnRtnEntColValue(HeaderCol, "evMnuId")
@@ -385,8 +385,8 @@ Partial Public Class OM_INSPremColnDetls
             BrID = Detailds.Tables(0).Rows(0).Item(1)
             SchmCode = Detailds.Tables(0).Rows(0).Item(3)
             SubSchmCode = Detailds.Tables(0).Rows(0).Item(5)
-            PerID = Detailds.Tables(0).Rows(0).Item(6)
-            StrAcct = BrID & "|" & SchmCode & "|" & SubSchmCode & "|" & PerID
+            OverDueProcessDt = Detailds.Tables(0).Rows(0).Item(6)
+            StrAcct = BrID & "|" & SchmCode & "|" & SubSchmCode & "|" & OverDueProcessDt
 
             strPKID = Detailds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             UniqueId = StrScrId & StrCtdBy & DateStr
@@ -418,7 +418,7 @@ Partial Public Class OM_INSPremColnDetls
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
                     End If
-                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, Operation)
+                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "-1" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0" : ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
@@ -452,7 +452,7 @@ Partial Public Class OM_INSPremColnDetls
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
                         Return ReturnString
                     End If
-                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, PerID, StrErrMsg, StrLang, Operation)
+                    ReturnString = ObjBL.FnChkBusnDt(UniqueId, BrID, SchmCode, SubSchmCode, OverDueProcessDt, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "0" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
@@ -552,8 +552,7 @@ Partial Public Class OM_INSPremColnDetls
 
             objDALBSy.FuncInitComp()                                                                        ''--Common DAL
             dsc = objDALBSy.FnRtnListItem(strUnqID, strPurpose, Ent_Col, EntVar)
-            FnRtnListItem = objthedll.FnDSToXML(dsc)
-            Return FnRtnListItem
+            Return objthedll.FnDSToXML(dsc)
         Catch Exp As Exception
             Throw
         End Try
@@ -725,7 +724,7 @@ Partial Public Class OM_INSPremColnDetls
                                      ByVal EventName As String, Optional ByVal CtrlSpecValue As String = "") As String()
         Dim StrGL As String
         Dim dsDet As New DataSet
-        Dim StrMnuId, StrCtdBy, StrCtdDt, StrScrId, StrScrDID As String
+        Dim StrMnuId, StrCtdBy, StrCtdDt, DateStr, StrScrDID As String
 
         Try
             Dim StrAC(2) As String
@@ -736,8 +735,8 @@ Partial Public Class OM_INSPremColnDetls
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
-            StrScrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
-            StrScrDID = StrMnuId & StrCtdBy & StrScrId
+            DateStr = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            StrScrDID = StrMnuId & StrCtdBy & DateStr
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
             ObjDB.FuncCreateConnection(StrScrDID, strConn)
             objDAL.ScrXmlCaption = ScrXmlCaption  '''-------------- I M P O R T A N T --------------------------
@@ -776,21 +775,21 @@ Partial Public Class OM_INSPremColnDetls
         Dim StrRecStatus, StrAst_XML As String
         Dim Ret(3) As String
         Dim StrUnauth(2) As String
-        Dim StrHistroy, StrAcctMtch As String
+        Dim StrHistory, StrAcctMtch As String
         Dim RetArray(2) As String
         Try
             StrAst_XML = objthedll.FnDSToXML(Detailds)
             StrAcctMtch = Detailds.Tables("INS_tPremCollDet").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(5) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(6)
             Ret = objAuth.FnChkApprv(UniqueId, StrMnuId)
             If Ret(0) = "0" Then
-                StrHistroy = FnIsHistory(UniqueId, StrScrId, StrMnuId)
+                StrHistory = FnIsHistory(UniqueId, StrScrId, StrMnuId)
             Else
-                StrHistroy = "N"
+                StrHistory = "N"
             End If
 
-            RetArray = objDAL.FnInsert(UniqueId, StrAst_XML, StrScrId, StrHistroy, StrCtdBy, StrCtdDt)
+            RetArray = objDAL.FnInsert(UniqueId, StrAst_XML, StrScrId, StrHistory, StrCtdBy, StrCtdDt)
             If RetArray(0) = "0" Then
-                ErrorFlag = CStr(1)
+                ErrorFlag = "1"
             Else
                 Call objAuth.FnInsertUnAuth(UniqueId, StrScrId, StrAcctMtch, StrBrId, "", StrCtdBy, StrCtdDt, StrAst_XML)
                 If _ParentMnuId <> "" Then
@@ -823,11 +822,11 @@ Partial Public Class OM_INSPremColnDetls
     End Function
 
     Public Function FnUpdate() As String
-        Dim StrRecStatus, StrAcct, StrAst_XML As String
+        Dim StrHistory, StrAcct, StrAst_XML As String
         Dim Ret(3) As String
         Dim StrUnauth() As String
         Try
-            StrRecStatus = FnIsHistory(UniqueId, StrScrId, StrMnuId)
+            StrHistory = FnIsHistory(UniqueId, StrScrId, StrMnuId)
             StrAst_XML = objthedll.FnDSToXML(Detailds)
             StrAcct = Detailds.Tables("INS_tPremCollDet").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(5) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(6)
 
@@ -840,10 +839,10 @@ Partial Public Class OM_INSPremColnDetls
                 Else
                     objAuth.FnUpdateUnAuth(UniqueId, StrMnuId, StrAcct, StrBrId, "", StrAst_XML, StrCtdBy, StrCtdDt)
                 End If
-                StrRecStatus = "N"
-                objDAL.FnUpdate(UniqueId, StrAst_XML, StrScrId, StrRecStatus, StrCtdBy, StrCtdDt, Operation, "Y")
+                StrHistory = "N"
+                objDAL.FnUpdate(UniqueId, StrAst_XML, StrScrId, StrHistory, StrCtdBy, StrCtdDt, Operation, "Y")
             Else
-                objDAL.FnUpdate(UniqueId, StrAst_XML, StrScrId, StrRecStatus, StrCtdBy, StrCtdDt, Operation, "N")
+                objDAL.FnUpdate(UniqueId, StrAst_XML, StrScrId, StrHistory, StrCtdBy, StrCtdDt, Operation, "N")
             End If
         Catch Exp As Exception
             Throw
@@ -852,12 +851,12 @@ Partial Public Class OM_INSPremColnDetls
 
     Public Function FnReject() As String
         Dim StrResult(3) As String
-        Dim StrHistroy, StrAcctMtch As String
+        Dim StrHistory, StrAcctMtch As String
         StrAcctMtch = Detailds.Tables("INS_tPremCollDet").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(5) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(6)
 
-        StrHistroy = FnIsHistory(UniqueId, StrScrId, StrMnuId)
+        StrHistory = FnIsHistory(UniqueId, StrScrId, StrMnuId)
         StrResult = objAuth.FnReject(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
-        StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(Detailds), StrScrId, StrHistroy, StrCtdBy, StrCtdDt, Operation, "R")
+        StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(Detailds), StrScrId, StrHistory, StrCtdBy, StrCtdDt, Operation, "R")
         objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
         If StrResult(0) = "-1" Then
             StrMsgId = "P004"
@@ -868,18 +867,18 @@ Partial Public Class OM_INSPremColnDetls
     End Function
 
     Public Function FnApprove() As String
-        Dim StrHistroy, StrResult(3) As String
+        Dim StrHistory, StrResult(3) As String
         Dim StrAcctMtch As String
         Try
             StrAcctMtch = Detailds.Tables("INS_tPremCollDet").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(5) + "|" + Detailds.Tables("INS_tPremCollDet").Rows(0).Item(6)
 
 
-            StrHistroy = FnIsHistory(UniqueId, StrScrId, StrMnuId)
+            StrHistory = FnIsHistory(UniqueId, StrScrId, StrMnuId)
             StrResult = objAuth.FnApprove(UniqueId, StrMnuId, StrAcctMtch, StrBrId, StrCtdBy, StrCtdDt)
             If StrResult(0) = "1" Then
                 ds = objthedll.FnXMLToDS(StrResult(1), "")
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
-                StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, StrHistroy, StrCtdBy, StrCtdDt, Operation, "N")
+                StrResult = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, StrHistory, StrCtdBy, StrCtdDt, Operation, "N")
                 If StrResult(0) = "-1" Then
                     objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, StrAcctMtch, StrBrId)
                     StrMsgId = "P003"
