@@ -410,9 +410,9 @@ Partial Public Class OM_INSArrearsDetls
         Dim Con As String
         Dim objDACon As New TTDataAccess.FRW.TTDataAccess.DAComCon
 
-        Dim StrSGLHeadId As String
         Dim StrPrdFB As String
-        Dim StrgheadId As String
+        Dim StrSGLHeadId As String
+        Dim StrGLHeadID As String
         Dim strUniqueKey As String
         Dim strRefPolid As String
         Dim strAcctDetFinal As String
@@ -442,9 +442,9 @@ Partial Public Class OM_INSArrearsDetls
             StrLang = objBSyGen.FnRtnEntColValue(strCtlDetails, "evUsrBrwLang")
 
             strAcctDetFinal = ds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + ds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + ds.Tables("INS_tArrearDetails").Rows(0).Item(5)
-            StrgheadId = ds.Tables(0).Rows(0).Item(1)
-            StrSGLHeadId = ds.Tables(0).Rows(0).Item(3)
-            StrPrdFB = ds.Tables(0).Rows(0).Item(5)
+            StrGLHeadID = ds.Tables(0).Rows(0).Item(1)
+            StrPrdFB = ds.Tables(0).Rows(0).Item(3)
+            StrSGLHeadId = ds.Tables(0).Rows(0).Item(5)
             strRefPolid = ds.Tables(0).Rows(0).Item(6)
 
 
@@ -454,7 +454,7 @@ Partial Public Class OM_INSArrearsDetls
             AuthRet = objAuth.FnDelUnAuthRecs(strUniqueKey, StrMnuId, strAcctDetFinal, StrBrId)
 
             If AuthRet(0) = "-1" Then
-                objDAL.FnDelete(strUniqueKey, StrgheadId, StrSGLHeadId, StrPrdFB, strRefPolid)
+                objDAL.FnDelete(strUniqueKey, StrGLHeadID, StrPrdFB, StrSGLHeadId, strRefPolid)
                 AuthRet(0) = "-1"
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
                 AuthRet(1) = objXMLMsg.FuncSetXMLString(strCtlDetails, ds, StrErrMsg)
@@ -673,7 +673,6 @@ Partial Public Class OM_INSArrearsDetls
     Public Function FnRtnListItem(ByVal strPurpose As String, ByVal strXml As String) As String
 
         Dim dsTmpMain As DataSet
-        Dim strListItms As String
         Dim colTmp As Collection
         Dim colTmp1 As Collection
 
@@ -694,8 +693,7 @@ Partial Public Class OM_INSArrearsDetls
             colTmp1.Add("p_BrID", Nothing, Nothing, Nothing)
             objDALBSy.FuncInitComp()
             dsTmpMain = objDALBSy.FnRtnListItem(strUnqID, strPurpose, colTmp, colTmp1)
-            strListItms = objthedll.FnDSToXML(dsTmpMain)
-            FnRtnListItem = strListItms
+            FnRtnListItem = objthedll.FnDSToXML(dsTmpMain)
 
         Catch
             Throw
@@ -1034,8 +1032,8 @@ Partial Public Class OM_INSArrearsDetls
     Public Function FnUpdate() As String
         Dim Ret() As String
         Dim HisAlw As String
-        Dim strVal As String
         Dim xmlString As String
+        Dim strAcctDetFinal As String
         Dim AuthRet() As String
 
         Try
@@ -1044,33 +1042,33 @@ Partial Public Class OM_INSArrearsDetls
 
             HisAlw = FnIsHistory(UniqueId, StrScrId, StrMnuId)
 
-            strVal = objthedll.FnDSToXML(Detailds)
-            xmlString = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
+            xmlString = objthedll.FnDSToXML(Detailds)
+            strAcctDetFinal = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
             Ret = objAuth.FnChkApprv(UniqueId, StrMnuId)
 
             If Ret(0) <> "0" Then
 
 
-                AuthRet = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, xmlString, StrBrId)
+                AuthRet = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId)
 
                 If AuthRet(0) = "0" Then
 
-                    objAuth.FnInsertUnAuth(UniqueId, StrMnuId, xmlString, StrBrId, "", StrCtdBy, StrCtdDt, strVal)
+                    objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", StrCtdBy, StrCtdDt, xmlString)
 
                 Else
 
-                    objAuth.FnUpdateUnAuth(UniqueId, StrMnuId, xmlString, StrBrId, "", strVal, StrCtdBy, StrCtdDt)
+                    objAuth.FnUpdateUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, "", xmlString, StrCtdBy, StrCtdDt)
 
                 End If
 
                 HisAlw = "N"
 
-                objDAL.FnUpdate(UniqueId, strVal, StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "Y")
+                objDAL.FnUpdate(UniqueId, xmlString, StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "Y")
 
 
             Else
 
-                objDAL.FnUpdate(UniqueId, strVal, StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "N")
+                objDAL.FnUpdate(UniqueId, xmlString, StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "N")
 
             End If
 
@@ -1084,19 +1082,19 @@ Partial Public Class OM_INSArrearsDetls
     End Function
     Public Function FnReject() As String
 
-        Dim xmlString As String
+        Dim strAcctDetFinal As String
         Dim HisAlw As String
         Dim Retarr(3) As String
 
-        xmlString = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
+        strAcctDetFinal = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
 
         HisAlw = FnIsHistory(UniqueId, StrScrId, StrMnuId)
 
-        Retarr = objAuth.FnReject(UniqueId, StrMnuId, xmlString, StrBrId)
+        Retarr = objAuth.FnReject(UniqueId, StrMnuId, strAcctDetFinal, StrBrId)
 
         Retarr = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(Detailds), StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "R")
 
-        objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, xmlString, StrBrId)
+        objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId)
 
         If Retarr(0) = "-1" Then
 
@@ -1114,17 +1112,17 @@ Partial Public Class OM_INSArrearsDetls
 
     Public Function FnApprove() As String
 
-        Dim xmlString As String
+        Dim strAcctDetFinal As String
         Dim HisAlw As String
         Dim AppArray(3) As String
 
         Try
 
-            xmlString = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
+            strAcctDetFinal = Detailds.Tables("INS_tArrearDetails").Rows(0).Item(1) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(3) + "|" + Detailds.Tables("INS_tArrearDetails").Rows(0).Item(5)
 
             HisAlw = FnIsHistory(UniqueId, StrScrId, StrMnuId)
 
-            AppArray = objAuth.FnApprove(UniqueId, StrMnuId, xmlString, StrBrId, StrCtdBy, StrCtdDt)
+            AppArray = objAuth.FnApprove(UniqueId, StrMnuId, strAcctDetFinal, StrBrId, StrCtdBy, StrCtdDt)
 
             If AppArray(0) = "1" Then
 
@@ -1132,7 +1130,7 @@ Partial Public Class OM_INSArrearsDetls
                 ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
                 AppArray = objDAL.FnUpdate(UniqueId, objthedll.FnDSToXML(ds), StrScrId, HisAlw, StrCtdBy, StrCtdDt, Operation, "N")
                 If AppArray(0) = "-1" Then
-                    objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, xmlString, StrBrId)
+                    objAuth.FnDeleteUnAuth(UniqueId, StrMnuId, strAcctDetFinal, StrBrId)
                     StrMsgId = "P003"
                 Else
                     StrMsgId = "E014"
